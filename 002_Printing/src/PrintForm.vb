@@ -392,7 +392,9 @@ Public Class PrintForm : Implements IDisposable
     ''' </summary>
     Private Sub PrintPage(ByVal sender As Object, ByVal e As PrintPageEventArgs)
         'This event is raised when it's the document's time to print into a printing device's graphics context: The PrintPageEventHandler calls PrintPage to print a page when printing begins.
-        Using pageGraphics As Graphics = e.Graphics
+        ' The print controller owns e.Graphics and ends the page on it after this handler, so
+        ' it is not disposed here.
+        Dim pageGraphics As Graphics = e.Graphics
             Select Case selectedPrintMode
                 Case PrintMode_ENUM.FitToPage
                     FitToPage(pageGraphics, e)
@@ -410,7 +412,6 @@ Public Class PrintForm : Implements IDisposable
                     ' clipped at the page edge.
                     pageGraphics.DrawImage(formScreenshot, e.MarginBounds.X, e.MarginBounds.Y)
             End Select
-        End Using
         'Don't do multi-page printing
         e.HasMorePages = False
     End Sub
