@@ -60,7 +60,7 @@ Public Class Form1
         ' The LinePlot holds this same list object, so it is refilled in place rather than
         ' replaced; a new list would not be drawn.
         bunProfCurve.Clear()
-        For x As Integer = 0 To 78
+        For x As Integer = 0 To 79
             dataY(x) = currBuffer(x)
             bunProfCurve.Add(dataY(x))
         Next
