@@ -144,35 +144,35 @@ namespace AcopChart
 
 		protected int calcDetermination(double[] matrix, int dimens, double[] pOut)
 		{
-			int i, j;
-			double[] cross = new double[1];
-			double[] next_cross = new double[1];
-			double[] before_cross = new double[1];
-			int next, before;
+			int i, j, k, pivot;
+			double factor;
+			double cross = 1;
+			double[] m = new double[dimens * dimens];
 
 			if (dimens < 2) return -1;
-			if (dimens == 2) {
-				cross[0] = (matrix[0] * matrix[3] - matrix[1] * matrix[2]);
-			} else {
-				for (i = 0; i < dimens; i++) {
-					next = i; //i+j
-					before = dimens - i - 1; //dimens -i-j
-
-					next_cross[0] = matrix[next];
-					before_cross[0] = matrix[before];
-
-					for (j = 1; j < dimens; j++) {
-						if ((++next) >= dimens) next = 0;
-						if ((--before) < 0) before = dimens - 1;
-
-						next_cross[0] *= matrix[j * dimens + next];
-						before_cross[0] *= matrix[j * dimens + before];
+			// Gaussian elimination with partial pivoting on a copy: the determinant is the
+			// product of the pivots, its sign changed at each row swap.
+			Array.Copy(matrix, m, dimens * dimens);
+			for (i = 0; i < dimens && cross != 0; i++) {
+				pivot = i;
+				for (j = i + 1; j < dimens; j++)
+					if (Math.Abs(m[j * dimens + i]) > Math.Abs(m[pivot * dimens + i])) pivot = j;
+				if (pivot != i) {
+					cross = -cross;
+					for (k = 0; k < dimens; k++) {
+						factor = m[i * dimens + k];
+						m[i * dimens + k] = m[pivot * dimens + k];
+						m[pivot * dimens + k] = factor;
 					}
-					cross[0] += next_cross[0] - before_cross[0];
-
+				}
+				cross *= m[i * dimens + i];
+				for (j = i + 1; j < dimens && cross != 0; j++) {
+					factor = m[j * dimens + i] / m[i * dimens + i];
+					for (k = i; k < dimens; k++)
+						m[j * dimens + k] -= factor * m[i * dimens + k];
 				}
 			}
-			pOut[0] = cross[0];
+			pOut[0] = cross;
 			return 0;
 		}
 
@@ -351,7 +351,7 @@ namespace AcopChart
 			int mode = 0;
 			int tryNum = 300;
 
-			if (flag >= AcopConst.FFT_POLYNORM_QUARTIC_FIT || flag <= AcopConst.FFT_RI_INVERSE) return -1;
+			if (flag > AcopConst.FFT_POLYNORM_QUARTIC_FIT || flag <= AcopConst.FFT_RI_INVERSE) return -1;
 
 			if (flag >= AcopConst.FFT_LINE_FIT &&
 				  flag <= AcopConst.FFT_POLYNORM_QUARTIC_FIT) {
