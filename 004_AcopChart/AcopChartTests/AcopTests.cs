@@ -34,14 +34,20 @@ namespace AcopChart {
 			return h.y.Take(h.npoints).ToArray();
 		}
 
-		int bluePixels() {
+		static bool blue(Color c) { return c.B>150 && c.R<100 && c.G<100; }
+		static bool red(Color c) { return c.R>200 && c.G<80 && c.B<80; }
+		static bool green(Color c) { return c.G>100 && c.R<80 && c.B<80; }
+		static bool orange(Color c) { return c.R>200 && c.G>120 && c.G<200 && c.B<60; }
+		static bool magenta(Color c) { return c.R>200 && c.B>200 && c.G<80; }
+
+		int pixels(Func<Color, bool> match) {
 			using(Bitmap image=new Bitmap(acop.Width, acop.Height)) {
 				acop.DrawToBitmap(image, new Rectangle(0, 0, acop.Width, acop.Height));
 				int n=0;
 				for(int x=0; x<image.Width; ++x)
 					for(int y=0; y<image.Height; ++y) {
 						Color c=image.GetPixel(x, y);
-						if( c.B>150 && c.R<100 && c.G<100 )
+						if( match(c) )
 							n++;
 					}
 				return n;
@@ -56,10 +62,10 @@ namespace AcopChart {
 				Assert.Equal(0, acop.setData(0, y, range(40), Color.Blue));
 				if( mode==AcopConst.mode_textbox ) {
 					Assert.Equal(40, acop.textArea.Lines.Count(l => l.Length>0));
-					Assert.True(bluePixels()==0, "textbox");
+					Assert.True(pixels(blue)==0, "textbox");
 				}
 				else
-					Assert.True(bluePixels()>20, "mode "+mode);
+					Assert.True(pixels(blue)>20, "mode "+mode);
 			}
 		}
 
@@ -121,6 +127,132 @@ namespace AcopChart {
 			Assert.InRange(acop.getHisto(0).iy[1], height-height/3-1, height-height/3+1);
 			y.setDispscale(Math.Pow(10, y.min), Math.Pow(10, y.max));
 			Assert.Equal(3, y.max, 9);
+		}
+
+		[Fact]
+		public void AppendingWrapsPastTheBufferEndWithAGapAndTheLeadingEdgeAtTheNewestPoint() {
+			acop.LeadingEdgeMotion=1;
+			acop.LeadingEdgeGapSize=2;
+			acop.LeadingEdgeMode=3;
+			acop.LeadingEdgeColor=Color.Red;
+			Assert.Equal(0, acop.setData(0, new double[] {0, 0, 0, 0, 0, 10}, null, Color.Blue));
+			for(int i=0; i<3; ++i)
+				Assert.Equal(i, acop.updateScreen(0, true, new double[] {5+i}, 1, -1, null));
+			AcopHisto h=acop.getHisto(0);
+			Assert.Equal(new double[] {5, 6, 7, 0, 0, 10}, h.y);
+			Assert.Equal(new[] {0, 0, 0, 1, 1, 0}, h.disable.Select(c => (int)c));
+			Assert.Equal(2, h.edgeIndex);
+			Assert.True(pixels(red)>0);
+		}
+
+		[Fact]
+		public void AppendingPastTheBufferEndWithoutMotionShiftsTheTraceLeft() {
+			Assert.Equal(0, acop.setData(0, new double[] {1, 2, 3, 4, 5, 6}, null, Color.Blue));
+			acop.updateScreen(0, true, new double[] {7}, 1, -1, null);
+			acop.updateScreen(0, true, new double[] {8}, 1, -1, null);
+			Assert.Equal(new double[] {3, 4, 5, 6, 7, 8}, acop.getHisto(0).y);
+			Assert.Equal(-7, acop.updateScreen(0, true, new double[7], 7, -1, null));
+		}
+
+		[Fact]
+		public void ReadingBackGivesTheDataAsDrawnUpToADisabledPoint() {
+			acop.XShift=10;
+			acop.YScale=2;
+			Assert.Equal(0, acop.setData(0, new double[] {1, 2, 3, 4}, new double[] {0, 1, 2, 3}, Color.Blue, new byte[] {0, 0, 0, 1}));
+			double[] y=new double[4], x=new double[4];
+			Assert.Equal(3, acop.getDrawnData(0, y, x, -1, 0));
+			Assert.Equal(new double[] {2, 4, 6, 0}, y);
+			Assert.Equal(new double[] {10, 11, 12, 0}, x);
+			Assert.Equal(-9, acop.getDrawnData(0, y, x, -1, 3));
+		}
+
+		[Fact]
+		public void TheIndexAtAnXValueAndAtTheEdges() {
+			Assert.Equal(0, acop.setData(0, new double[] {1, 2, 3, 4, 5}, new double[] {0, 1, 2, 3, 4}, Color.Blue));
+			Assert.Equal(1, acop.getHistoIndex(0, 1.2));
+			Assert.Equal(3, acop.getHistoIndex(0, 2.8));
+			Assert.Equal(0, acop.getHistoIndex(0, -5));
+			Assert.Equal(4, acop.getHistoIndex(0, 100));
+		}
+
+		[Fact]
+		public void ExtraGridLinesOnBothAxes() {
+			Assert.Equal(0, acop.setData(0, new double[] {1, 9}, null, Color.Blue));
+			Assert.Equal(0, pixels(green)+pixels(orange));
+			acop.loadAxis(0, 1, new double[] {0.5}, new[] {Color.Green}, new[] {AcopConst.PS_SOLID}, new[] {3});
+			acop.loadAxis(1, 1, new double[] {5}, new[] {Color.Orange}, new[] {AcopConst.PS_SOLID}, new[] {3});
+			Assert.True(pixels(green)>acop.aFrame.histRect.Height);
+			Assert.True(pixels(orange)>acop.aFrame.histRect.Width);
+		}
+
+		[Fact]
+		public void AKeptTraceIsDrawnInTheKeepPen() {
+			Assert.Equal(0, acop.setData(0, new double[] {1, 9, 3}, null, Color.Blue));
+			acop.KeepColor=Color.Magenta;
+			acop.keephisto(0);
+			Assert.Equal(0, pixels(blue));
+			Assert.True(pixels(magenta)>20);
+		}
+
+		void mouse(string handler, int x, int y) {
+			MouseEventArgs e=new MouseEventArgs(MouseButtons.Left, 1, x, y, 0);
+			typeof(Acop).GetMethod(handler, System.Reflection.BindingFlags.NonPublic|System.Reflection.BindingFlags.Instance).Invoke(acop, new object[] {e});
+		}
+
+		[Fact]
+		public void MouseEventsGiveIndexAndUserCoordinatesAndADraggedRectangleZooms() {
+			Assert.Equal(0, acop.setData(0, new double[] {0, 10, 20, 30, 40}, new double[] {0, 1, 2, 3, 4}, Color.Blue));
+			System.Collections.Generic.List<AcopEvent> events=new System.Collections.Generic.List<AcopEvent>();
+			acop.AcopMouseEvent+=(sender, e) => events.Add(e);
+			AcopHisto h=acop.getHisto(0);
+			Point p=new Point(h.ix[2]+acop.aFrame.histRect.X, h.iy[2]+acop.aFrame.histRect.Y);
+			foreach(string handler in new[] {"OnMouseMove", "OnMouseClick", "OnMouseDoubleClick"})
+				mouse(handler, p.X, p.Y);
+			Assert.Equal(new[] {1, 2, 6}, events.Select(e => e.getEventType()));
+			Assert.All(events, e => Assert.Equal(2, e.getArrayIndex()));
+			Assert.Equal(2, events[0].getMousePositionX(), 1);
+			Assert.Equal(20, events[0].getMousePositionY(), 0);
+
+			events.Clear();
+			mouse("OnMouseDown", p.X, p.Y);
+			Point q=new Point(h.ix[3]+acop.aFrame.histRect.X, h.iy[3]+acop.aFrame.histRect.Y);
+			mouse("OnMouseMove", q.X, q.Y);
+			mouse("OnMouseUp", q.X, q.Y);
+			AcopEvent zoom=events.Last();
+			Assert.Equal(new[] {7, 1, 3}, events.Select(e => e.getEventType()));
+			Assert.Equal(new double[] {2, 3, 20, 30}, new[] {zoom.getZoomXMin(), zoom.getZoomXMax(), zoom.getZoomYMin(), zoom.getZoomYMax()}.Select(v => Math.Round(v)));
+			Assert.True(acop.isZoomedFlag);
+			Assert.Equal(zoom.getZoomXMin(), acop.sca[0].min, 6);
+
+			Rectangle icon=acop.aFrame.zoomIcon;
+			mouse("OnMouseClick", icon.X+2, icon.Y+2);
+			Assert.False(acop.isZoomedFlag);
+			Assert.Equal(new double[] {0, 4}, new[] {acop.sca[0].min, acop.sca[0].max});
+
+			events.Clear();
+			typeof(Acop).GetMethod("OnMouseEnter", System.Reflection.BindingFlags.NonPublic|System.Reflection.BindingFlags.Instance).Invoke(acop, new object[] {EventArgs.Empty});
+			typeof(Acop).GetMethod("OnMouseLeave", System.Reflection.BindingFlags.NonPublic|System.Reflection.BindingFlags.Instance).Invoke(acop, new object[] {EventArgs.Empty});
+			Assert.Equal(new[] {4, 5}, events.Select(e => e.getEventType()));
+		}
+
+		[Fact]
+		public void AveragingSmoothsSuccessiveTracesAndMarkersAndTagColoursAreDrawn() {
+			acop.Averaging=2;
+			acop.setData(0, new double[] {2, 2, 2, 2}, null, Color.Blue);
+			Assert.Equal(new double[] {3, 3, 3, 3}, load(new double[] {4, 4, 4, 4}, 0));
+			Assert.Equal(new double[] {4.5, 4.5, 4.5, 4.5}, load(new double[] {6, 6, 6, 6}, 0));
+
+			acop.Averaging=1;
+			acop.DisplayMode=AcopConst.mode_dots;
+			acop.DrawWidth=3;
+			acop.Tagging=true;
+			acop.PTagColorArray=new[] {Color.Blue, Color.Red, Color.Blue, Color.Blue};
+			Assert.Equal(0, acop.setData(0, new double[] {1, 2, 3, 4}, null, Color.Blue));
+			Assert.True(pixels(red)>0);
+			acop.MarkerColor=Color.Lime;
+			Assert.Equal(0, pixels(green));
+			acop.Marker=1;
+			Assert.True(pixels(green)>0);
 		}
 	}
 }

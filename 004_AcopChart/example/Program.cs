@@ -40,6 +40,33 @@ namespace AcopExample {
 			acop.FFT=choose(args, 1, fftModes);
 			acop.XExtent=2;
 			acop.YExtent=0.4;
+			// Trace 1 is appended to on a timer, one point at a time: it wraps to the start past its
+			// buffer's end, with a gap and the leading edge at the newest point.
+			acop.LeadingEdgeMotion=1;
+			acop.LeadingEdgeGapSize=5;
+			acop.LeadingEdgeMode=3;
+			acop.LeadingEdgeXExtent=4;
+			acop.LeadingEdgeYExtent=0.5;
+			acop.WrapAround=true;
+			int fft=acop.FFT;
+			acop.FFT=0;
+			double[] live=new double[x.Length];
+			for(int i=0; i<live.Length; ++i)
+				live[i]=0.5+0.3*noise.NextDouble();
+			acop.setData(1, live, x, Color.Red);
+			acop.FFT=fft;
+			// Extra grid lines at x 100 and y 5.
+			acop.loadAxis(0, 1, new double[] {100}, new Color[] {Color.Green}, new int[] {1}, new int[] {2});
+			acop.loadAxis(1, 1, new double[] {5}, new Color[] {Color.Orange}, new int[] {1}, new int[] {2});
+			acop.AcopMouseEvent+=(sender, e) => Console.WriteLine(
+				"event {0}: index {1} at ({2:G4}, {3:G4}); zoom x {4:G4}..{5:G4} y {6:G4}..{7:G4} secondary y {8:G4}..{9:G4}",
+				e.getEventType(), e.getArrayIndex(), e.getMousePositionX(), e.getMousePositionY(), e.getZoomXMin(),
+				e.getZoomXMax(), e.getZoomYMin(), e.getZoomYMax(), e.getSecondaryYMin(), e.getSecondaryYMax());
+			int step=0;
+			Timer timer=new Timer();
+			timer.Interval=100;
+			timer.Tick+=(sender, e) => acop.updateScreen(1, true, new double[] {1+0.5*Math.Sin(step++/10.0)}, 1, -1, null);
+			timer.Start();
 			Form form=new Form();
 			form.Text="Acop example: "+displayModes[acop.DisplayMode]+", "+fftModes[acop.FFT];
 			form.ClientSize=new System.Drawing.Size(640, 400);

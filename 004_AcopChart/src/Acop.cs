@@ -11,6 +11,8 @@ namespace AcopChart {
 	/// the extra grid lines of the axes (AcopAxis). A trace is loaded with setData and drawn in the
 	/// display mode, FFT or fit set before it.
 	/// </summary>
+	public delegate void AcopEventHandler(object sender, AcopEvent e);
+
 	public class Acop : UserControl {
 		protected internal AcopScale[] sca;
 		protected internal AcopFrame aFrame;
@@ -71,6 +73,13 @@ namespace AcopChart {
 		protected internal bool isZoomedFlag;
 		protected internal int yzero;
 		protected internal Drawing.Rectangle tagRect, histRoundRect;
+		// zoom: the rectangle being dragged, in control coordinates
+		protected Drawing.Point zoomStart;
+		protected Drawing.Rectangle zoomRect;
+		protected bool zooming;
+
+		/// <summary>Mouse move, click, double click, press, enter and leave, and the zoom of a dragged rectangle.</summary>
+		public event AcopEventHandler AcopMouseEvent;
 
 		public Acop() {
 			sca=new AcopScale[3];
@@ -114,6 +123,8 @@ namespace AcopChart {
 			lastDisp=index;
 			if( m_lock==0 )
 				m_histstart=index;
+			if( wrapAround && h.y!=null )
+				h.getMaxWindow();
 			autoScale();
 			prepareDraw();
 			return ret;
@@ -122,6 +133,53 @@ namespace AcopChart {
 		/// <summary>The trace of an index, for its statistics and its annotation and status points.</summary>
 		public AcopHisto getHisto(int index) {
 			return histo[index];
+		}
+
+		/// <summary>
+		/// Appends to trace index (appendFlag) or replaces part of it: count values of yData (and
+		/// xData, if given) from startIndex (-1: after the last appended point). Returns
+		/// updateScreen's code: the last index written, or a negative error.
+		/// </summary>
+		public int updateScreen(int index, bool appendFlag, object yData, int count, int startIndex, object xData) {
+			return histo[index].updateScreen(appendFlag, yData, count, startIndex, xData);
+		}
+
+		/// <summary>
+		/// Copies what trace index draws (after shift, scale and transforms) into yArray and xArray
+		/// (either may be null; xArray may be a string array for the x labels), count values (-1:
+		/// all) from start. Returns the number copied, or a negative error.
+		/// </summary>
+		public int getDrawnData(int index, object yArray, object xArray, int count, int start) {
+			return histo[index].getDrawnData(yArray, xArray, count, start, 0);
+		}
+
+		/// <summary>The data index of trace index at the x value.</summary>
+		public int getHistoIndex(int index, double x) {
+			return histo[index].getHistoIndex(x, 0);
+		}
+
+		/// <summary>
+		/// Extra grid lines on axis index (0 vertical lines at x positions, 1 horizontal lines at y
+		/// positions), with their colours, styles and widths; returns loadData's count of changes.
+		/// </summary>
+		public int loadAxis(int index, int size, object positions, Color[] colors, int[] styles, int[] widths) {
+			int ret=axis[index].loadData(size, positions, colors, styles, widths);
+			axis[index].axisON=true;
+			Invalidate();
+			return ret;
+		}
+
+		/// <summary>Draws trace index from now on in the keep pen (KeepWidth, KeepStyle, KeepColor).</summary>
+		public void keephisto(int index) {
+			histo[index].keephisto();
+			Invalidate();
+		}
+
+		/// <summary>Back from a zoom to the scales the user set (or the data's, where bestScale is set).</summary>
+		public void unzoom() {
+			isZoomedFlag=false;
+			autoScale();
+			prepareDraw();
 		}
 
 		/// <summary>Turns the display mode into the trace's drawing mode, dots and bar-histo flags.</summary>
@@ -197,6 +255,8 @@ namespace AcopChart {
 			aFrame.histRect=new Drawing.Rectangle(r.X+60, r.Y+10, Math.Max(r.Width-75, 2), Math.Max(r.Height-35, 2));
 			histRoundRect=new Drawing.Rectangle(0, 0, aFrame.histRect.Width, 20);
 			tagRect=aFrame.histRect;
+			aFrame.zoomIcon=new Drawing.Rectangle(aFrame.histRect.Right-aFrame.ZoomExtent/2-2, aFrame.histRect.Y+2,
+				aFrame.ZoomExtent/2, aFrame.ZoomExtent/2);
 			textArea.Bounds=aFrame.histRect;
 			aFrame.getOxleftright(histo[m_histstart], sca[0]);
 			int height=aFrame.histRect.Height;
@@ -205,6 +265,8 @@ namespace AcopChart {
 			foreach(AcopHisto h in histo) {
 				if( h.displayON==0 || (h.y==null && h.dismode!=AcopConst.mode_textbox) )
 					continue;
+				if( wrapAround && h.y!=null && sca[0].log==0 )
+					h.setwrapindex();
 				h.setExtent();
 				h.mapScreen(-1);
 			}
@@ -252,6 +314,90 @@ namespace AcopChart {
 			}
 		}
 
+		void raiseMouseEvent(int type, Drawing.Point point) {
+			if( AcopMouseEvent==null )
+				return;
+			double[] user=new double[2];
+			int index=histo[m_histstart].getMousePosition(point, user);
+			AcopMouseEvent(this, new AcopEvent(this, type, index, point.X, point.Y, user[0], user[1]));
+		}
+
+		protected override void OnMouseMove(MouseEventArgs e) {
+			base.OnMouseMove(e);
+			if( zooming ) {
+				zoomRect=Drawing.Rectangle.FromLTRB(Math.Min(zoomStart.X, e.X), Math.Min(zoomStart.Y, e.Y),
+					Math.Max(zoomStart.X, e.X), Math.Max(zoomStart.Y, e.Y));
+				Invalidate();
+			}
+			raiseMouseEvent(AcopEvent.ACOP_MOUSE_MOVE_EVENT, e.Location);
+		}
+
+		protected override void OnMouseDown(MouseEventArgs e) {
+			base.OnMouseDown(e);
+			if( e.Button==MouseButtons.Left && aFrame.histRect.Contains(e.Location) && !(isZoomedFlag && aFrame.zoomIcon.Contains(e.Location)) ) {
+				zooming=true;
+				zoomStart=e.Location;
+				zoomRect=new Drawing.Rectangle(e.Location, Drawing.Size.Empty);
+			}
+			raiseMouseEvent(AcopEvent.ACOP_MOUSE_PRESSED_EVENT, e.Location);
+		}
+
+		/// <summary>A dragged rectangle of at least 3 by 3 pixels becomes the display range of all three scales.</summary>
+		protected override void OnMouseUp(MouseEventArgs e) {
+			base.OnMouseUp(e);
+			if( !zooming )
+				return;
+			zooming=false;
+			Drawing.Rectangle r=Drawing.Rectangle.Intersect(zoomRect, aFrame.histRect);
+			Invalidate();
+			if( r.Width<3 || r.Height<3 )
+				return;
+			double[] low=new double[2], high=new double[2];
+			histo[m_histstart].getMousePosition(new Drawing.Point(r.Left, r.Bottom), low);
+			histo[m_histstart].getMousePosition(new Drawing.Point(r.Right, r.Top), high);
+			double y2low=sca[2].min+sca[2].dispSize*(aFrame.histRect.Bottom-r.Bottom)/aFrame.histRect.Height;
+			double y2high=sca[2].min+sca[2].dispSize*(aFrame.histRect.Bottom-r.Top)/aFrame.histRect.Height;
+			if( sca[2].log!=0 ) {
+				y2low=Math.Pow(10, y2low);
+				y2high=Math.Pow(10, y2high);
+			}
+			sca[0].setDispscale(low[0], high[0]);
+			sca[1].setDispscale(low[1], high[1]);
+			sca[2].setDispscale(y2low, y2high);
+			for(int s=0; s<sca.Length; ++s) {
+				bool best=sca[s].bestScale;
+				sca[s].bestScale=false;
+				sca[s].scaleToGrid();
+				sca[s].bestScale=best;
+			}
+			isZoomedFlag=true;
+			prepareDraw();
+			if( AcopMouseEvent!=null )
+				AcopMouseEvent(this, new AcopEvent(this, AcopEvent.ACOP_MOUSE_ZOOM_EVENT, low[0], low[1], high[0], high[1], y2low, y2high));
+		}
+
+		protected override void OnMouseClick(MouseEventArgs e) {
+			base.OnMouseClick(e);
+			if( isZoomedFlag && aFrame.zoomIcon.Contains(e.Location) )
+				unzoom();
+			raiseMouseEvent(AcopEvent.ACOP_MOUSE_CLICK_EVENT, e.Location);
+		}
+
+		protected override void OnMouseDoubleClick(MouseEventArgs e) {
+			base.OnMouseDoubleClick(e);
+			raiseMouseEvent(AcopEvent.ACOP_MOUSE_DCLICK_EVENT, e.Location);
+		}
+
+		protected override void OnMouseEnter(EventArgs e) {
+			base.OnMouseEnter(e);
+			raiseMouseEvent(AcopEvent.ACOP_MOUSE_ENTER_EVENT, PointToClient(MousePosition));
+		}
+
+		protected override void OnMouseLeave(EventArgs e) {
+			base.OnMouseLeave(e);
+			raiseMouseEvent(AcopEvent.ACOP_MOUSE_EXIT_EVENT, PointToClient(MousePosition));
+		}
+
 		protected override void OnResize(EventArgs e) {
 			base.OnResize(e);
 			prepareDraw();
@@ -272,6 +418,16 @@ namespace AcopChart {
 				a.drawAxis(g);
 			g.ResetClip();
 			g.ResetTransform();
+			using(Pen zoomPen=new Pen(ForeColor)) {
+				if( zooming )
+					g.DrawRectangle(zoomPen, zoomRect);
+				// The zoom icon: a click on it goes back to the user's scales.
+				if( isZoomedFlag ) {
+					Drawing.Rectangle z=aFrame.zoomIcon;
+					g.DrawRectangle(zoomPen, z);
+					g.DrawLine(zoomPen, z.Left+3, z.Top+z.Height/2, z.Right-3, z.Top+z.Height/2);
+				}
+			}
 		}
 
 		/// <summary>Grid lines at the ticks of the x and y scales in their grid line colour, with the tick values.</summary>
@@ -334,6 +490,35 @@ namespace AcopChart {
 		public Color TagBackColor { get { return m_tagBackColor; } set { m_tagBackColor=value; } }
 		public double LeadingEdgeXExtent { get { return _LeadingEdgeXExtent; } set { _LeadingEdgeXExtent=value; } }
 		public double LeadingEdgeYExtent { get { return _LeadingEdgeYExtent; } set { _LeadingEdgeYExtent=value; } }
+
+		public int KeepWidth { get { return keepWidth; } set { keepWidth=value; } }
+		public int KeepStyle { get { return keepStyle; } set { keepStyle=value; } }
+		public Color KeepColor { get { return keepColor; } set { keepColor=value; } }
+		/// <summary>The number of successive traces averaged; 1 leaves the data as it is.</summary>
+		public int Averaging { get { return m_averaging; } set { m_averaging=value; } }
+		public Color LeadingEdgeColor { get { return _LeadingEdgeColor; } set { _LeadingEdgeColor=value; } }
+		/// <summary>Points left empty ahead of the newest one while appending.</summary>
+		public int LeadingEdgeGapSize { get { return _LeadingEdgeGapSize; } set { _LeadingEdgeGapSize=value; } }
+		/// <summary>0 no leading edge, 1 a horizontal line, 2 a vertical one, 3 both.</summary>
+		public int LeadingEdgeMode { get { return _LeadingEdgeMode; } set { _LeadingEdgeMode=value; } }
+		/// <summary>0 shifts the trace left when appending past the buffer's end, otherwise it wraps to the start.</summary>
+		public int LeadingEdgeMotion { get { return _LeadingEdgeMotion; } set { _LeadingEdgeMotion=value; } }
+		public int LeadingEdgeStyle { get { return _LeadingEdgeStyle; } set { _LeadingEdgeStyle=value; } }
+		public int LeadingEdgeWidth { get { return _LeadingEdgeWidth; } set { _LeadingEdgeWidth=value; } }
+		/// <summary>0 no marker, 1 marks the present points, 2 keeps the present points as marks.</summary>
+		public int Marker { get { return m_marker; } set { m_marker=value; setmarkerflag(value); prepareDraw(); } }
+		public Color MarkerColor { get { return m_markerColor; } set { m_markerColor=value; } }
+		/// <summary>0 a short line of the trace's width, otherwise 1 horizontal, 2 vertical, 3 both over the extents.</summary>
+		public int MarkerMode { get { return m_markerMode; } set { m_markerMode=value; } }
+		public int MarkerStyle { get { return m_markerStyle; } set { m_markerStyle=value; } }
+		public int MarkerWidth { get { return m_markerWidth; } set { m_markerWidth=value; } }
+		public double MarkerXExtent { get { return m_markerXExtent; } set { m_markerXExtent=value; } }
+		public double MarkerYExtent { get { return m_markerYExtent; } set { m_markerYExtent=value; } }
+		public bool Tagging { get { return m_tagging; } set { m_tagging=value; Invalidate(); } }
+		public Color TagColor { get { return m_tagColor; } set { m_tagColor=value; } }
+		/// <summary>The colour of each point of a histogram, dots, rectangle, circle or annotation trace, while Tagging is set.</summary>
+		public Color[] PTagColorArray { get { return pTagColorArray; } set { pTagColorArray=value; nElement= value==null ? 0 : value.Length; } }
+		public bool WrapAround { get { return wrapAround; } set { wrapAround=value; } }
 
 		// scales: 0 x, 1 y, 2 secondary y
 		void setUserRange(int s, double min, double max) {
