@@ -245,6 +245,8 @@ namespace AcopChart {
 				sc.setDispscale(lo, hi);
 				sc.scaleToGrid();
 			}
+			if( m_marker==2 )
+				setmarkerflag(2);
 		}
 
 		/// <summary>
@@ -371,6 +373,8 @@ namespace AcopChart {
 				sca[s].bestScale=best;
 			}
 			isZoomedFlag=true;
+			if( m_marker==2 )
+				setmarkerflag(2);
 			prepareDraw();
 			if( AcopMouseEvent!=null )
 				AcopMouseEvent(this, new AcopEvent(this, AcopEvent.ACOP_MOUSE_ZOOM_EVENT, low[0], low[1], high[0], high[1], y2low, y2high));
