@@ -194,9 +194,12 @@ namespace AcopChart {
 			Assert.True(pixels(magenta)>20);
 		}
 
-		void mouse(string handler, int x, int y) {
-			MouseEventArgs e=new MouseEventArgs(MouseButtons.Left, 1, x, y, 0);
+		void raise(string handler, EventArgs e) {
 			typeof(Acop).GetMethod(handler, System.Reflection.BindingFlags.NonPublic|System.Reflection.BindingFlags.Instance).Invoke(acop, new object[] {e});
+		}
+
+		void mouse(string handler, int x, int y) {
+			raise(handler, new MouseEventArgs(MouseButtons.Left, 1, x, y, 0));
 		}
 
 		[Fact]
@@ -230,8 +233,8 @@ namespace AcopChart {
 			Assert.Equal(new double[] {0, 4}, new[] {acop.sca[0].min, acop.sca[0].max});
 
 			events.Clear();
-			typeof(Acop).GetMethod("OnMouseEnter", System.Reflection.BindingFlags.NonPublic|System.Reflection.BindingFlags.Instance).Invoke(acop, new object[] {EventArgs.Empty});
-			typeof(Acop).GetMethod("OnMouseLeave", System.Reflection.BindingFlags.NonPublic|System.Reflection.BindingFlags.Instance).Invoke(acop, new object[] {EventArgs.Empty});
+			raise("OnMouseEnter", EventArgs.Empty);
+			raise("OnMouseLeave", EventArgs.Empty);
 			Assert.Equal(new[] {4, 5}, events.Select(e => e.getEventType()));
 		}
 

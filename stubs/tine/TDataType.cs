@@ -148,10 +148,7 @@ namespace tine
 		/// <summary>Shape and data as they travel: format, length, tag, element size, payload.</summary>
 		internal void Write(BinaryWriter w)
 		{
-			w.Write((byte)format);
-			w.Write(length);
-			w.Write(tag);
-			w.Write(elementSize);
+			WriteShape(w);
 			byte[] payload = new byte[format == DataFormat.Float ? length * 4 : format == DataFormat.BClass ? length * elementSize : 0];
 			if (format == DataFormat.Float)
 				Buffer.BlockCopy(floats, 0, payload, 0, payload.Length);

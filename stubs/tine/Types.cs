@@ -30,17 +30,14 @@ namespace tine
 		BClass = 2
 	}
 
-	/// <summary>Tags an array of structures with the structure's name so that it can travel.</summary>
+	/// <summary>
+	/// Tags an array of structures so that clients can read it. Here every structure travels
+	/// tagged with its name already (see TDataType), so there is nothing more to keep.
+	/// </summary>
 	public class TTaggedStruct
 	{
-		internal readonly string Tag;
-		internal readonly int Size;
-
 		public TTaggedStruct(System.Array structures)
 		{
-			System.Type type = structures.GetType().GetElementType();
-			Tag = type.Name;
-			Size = System.Runtime.InteropServices.Marshal.SizeOf(type);
 		}
 	}
 }
