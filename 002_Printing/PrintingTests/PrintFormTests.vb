@@ -57,6 +57,20 @@ Public Class PrintFormTests
         Return Nothing
     End Function
 
+    ' Pumps messages until the form's black square is on screen again, for at most ten seconds.
+    Private Sub WaitUntilTheScreenShowsTheBlackSquare()
+        Dim deadline As Date = Date.Now.AddSeconds(10)
+        Using pixel As New Bitmap(1, 1)
+            Do
+                Application.DoEvents()
+                Threading.Thread.Sleep(25)
+                Using g As Graphics = Graphics.FromImage(pixel)
+                    g.CopyFromScreen(form.PointToScreen(New Point(10, 10)), Point.Empty, New Size(1, 1))
+                End Using
+            Loop Until pixel.GetPixel(0, 0).ToArgb() = Color.Black.ToArgb() OrElse Date.Now > deadline
+        End Using
+    End Sub
+
     Private Function Screenshot(ByVal printer As PrintForm) As Bitmap
         Return CType(screenshotField.GetValue(printer), Bitmap)
     End Function
@@ -103,10 +117,7 @@ Public Class PrintFormTests
                             shown = Screenshot(printer).GetPixel(10, 10)
                             ' The dialog opens over the form; moved aside, it leaves the form to be captured again.
                             preview.Location = New Point(300, 200)
-                            For i As Integer = 1 To 20
-                                Application.DoEvents()
-                                Threading.Thread.Sleep(25)
-                            Next
+                            WaitUntilTheScreenShowsTheBlackSquare()
                             Dim counter As PrintPageEventHandler = Sub(s, e) pages += 1
                             AddHandler preview.Document.PrintPage, counter
                             preview.invertCheckBox.Checked = False
