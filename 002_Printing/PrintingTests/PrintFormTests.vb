@@ -22,8 +22,21 @@ Public Class PrintFormTests
         form.Close()
     End Sub
 
+    Private Function PdfFiles() As String()
+        Return If(Directory.Exists(pdfFolder), Directory.GetFiles(pdfFolder, "*.pdf"), {})
+    End Function
+
     Private Function PdfCount() As Integer
-        Return If(Directory.Exists(pdfFolder), Directory.GetFiles(pdfFolder, "*.pdf").Length, 0)
+        Return PdfFiles().Length
+    End Function
+
+    ' The first page of a PDF as ghostscript renders it at 100 dpi, so a pixel is a hundredth of an inch.
+    Private Shared Function RenderedPage(ByVal pdf As String) As Bitmap
+        Dim png As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() & ".png")
+        Using gs As Diagnostics.Process = Diagnostics.Process.Start("gs", "-q -dNOPAUSE -dBATCH -sDEVICE=png16m -r100 -sOutputFile=""" & png & """ """ & pdf & """")
+            gs.WaitForExit()
+        End Using
+        Return New Bitmap(png)
     End Function
 
     ' Waits until the PDF printer has written at least count files in all, then returns the number.
@@ -57,22 +70,12 @@ Public Class PrintFormTests
         Return Nothing
     End Function
 
-    ' Pumps messages until the form's black square is on screen again, for at most ten seconds.
-    Private Sub WaitUntilTheScreenShowsTheBlackSquare()
-        Dim deadline As Date = Date.Now.AddSeconds(10)
-        Using pixel As New Bitmap(1, 1)
-            Do
-                Application.DoEvents()
-                Threading.Thread.Sleep(25)
-                Using g As Graphics = Graphics.FromImage(pixel)
-                    g.CopyFromScreen(form.PointToScreen(New Point(10, 10)), Point.Empty, New Size(1, 1))
-                End Using
-            Loop Until pixel.GetPixel(0, 0).ToArgb() = Color.Black.ToArgb() OrElse Date.Now > deadline
-        End Using
-    End Sub
-
     Private Function Screenshot(ByVal printer As PrintForm) As Bitmap
         Return CType(screenshotField.GetValue(printer), Bitmap)
+    End Function
+
+    Private Shared Function Pixels(ByVal image As Bitmap) As Integer()
+        Return Enumerable.Range(0, image.Width * image.Height).Select(Function(i) image.GetPixel(i Mod image.Width, i \ image.Width).ToArgb()).ToArray()
     End Function
 
     <Fact>
@@ -108,27 +111,56 @@ Public Class PrintFormTests
     End Sub
 
     <Fact>
+    Public Sub PrintPutsThePictureAtTheMarginsOfALandscapePageWithAndWithoutTheDialog()
+        Dim printer As New PrintForm(form)
+        Dim before As String() = PdfFiles()
+        printer.Print(True, leftMargin:=300, topMargin:=300, landscape:=True, includeFormCaption:=False)
+        WhenDialogOpens(Of Form)(Sub(dialog) Find(Of Button)(dialog, "OK").PerformClick())
+        printer.Print(False, leftMargin:=300, topMargin:=300, landscape:=True, includeFormCaption:=False)
+        Assert.Equal(before.Length + 2, WaitForPdfs(before.Length + 2))
+        For Each pdf As String In PdfFiles().Except(before)
+            ' The black square's top-left corner stands 3 inches from the page's left and top edges.
+            Using page As Bitmap = RenderedPage(pdf)
+                Assert.True(page.Width > page.Height, "landscape")
+                Assert.True(IsBlack(page, 303, 303) AndAlso Not IsBlack(page, 297, 303) AndAlso Not IsBlack(page, 303, 297), "margins")
+            End Using
+        Next
+    End Sub
+
+    <Fact>
     Public Sub PreviewShowsTheCaptureAndRecapturesWhenASettingChanges()
         Dim printer As New PrintForm(form)
-        Dim shown, changed As Color
-        Dim pages As Integer
+        ' The form's own captures without and with the caption, taken while nothing covers it.
+        Dim own As Integer()() = {False, True}.Select(Function(caption)
+                                                           Dim reference As New PrintForm(form) With {.includeFormCaption = caption}
+                                                           reference.GrabScreen()
+                                                           Return Pixels(Screenshot(reference))
+                                                       End Function).ToArray()
+        Dim shown As Color
+        Dim uninverted, withCaption As Integer()
+        Dim pages, overlapping As Integer
+        ' The dialog stays where it opens, over the form.
         WhenDialogOpens(Of PrintPreviewDialogSelectSettings)(Sub(preview)
                             Application.DoEvents()
                             shown = Screenshot(printer).GetPixel(10, 10)
-                            ' The dialog opens over the form; moved aside, it leaves the form to be captured again.
-                            preview.Location = New Point(300, 200)
-                            WaitUntilTheScreenShowsTheBlackSquare()
+                            overlapping = preview.Controls.Cast(Of Control)().Count(Function(c) c IsNot preview.PrintPreviewControl AndAlso c.Bounds.IntersectsWith(preview.PrintPreviewControl.Bounds))
                             Dim counter As PrintPageEventHandler = Sub(s, e) pages += 1
                             AddHandler preview.Document.PrintPage, counter
                             preview.invertCheckBox.Checked = False
                             Application.DoEvents()
-                            changed = Screenshot(printer).GetPixel(10, 10)
+                            uninverted = Pixels(Screenshot(printer))
+                            preview.captionCheckBox.Checked = True
+                            Application.DoEvents()
+                            withCaption = Pixels(Screenshot(printer))
                             preview.Close()
                         End Sub)
         ' Without the caption the capture is the client area, so (10, 10) lies in the black square.
         printer.PrintPreview(invertBlackAndWhite:=True, includeFormCaption:=False)
         Assert.Equal(Color.White.ToArgb(), shown.ToArgb())
-        Assert.Equal(Color.Black.ToArgb(), changed.ToArgb())
+        ' Neither the toolbar nor the settings cover the page area.
+        Assert.Equal(0, overlapping)
+        Assert.Equal(own(0), uninverted)
+        Assert.Equal(own(1), withCaption)
         Assert.True(pages > 0)
     End Sub
 
@@ -143,12 +175,15 @@ Public Class PrintFormTests
 
     <Fact>
     Public Sub PrintToLogBookSendsOneXmlEntryToTheNamedPrinter()
-        Dim entry As XElement = LogbookEntry(Sub(p) p.PrintToLogBook("\\logbook-printer.example\lb", "tester", PrintForm.LogbookSeverity_ENUM.Warning, "Title", "Message"))
+        Dim entry As XElement = LogbookEntry(Sub(p) p.PrintToLogBook("\\logbook-printer.example\lb", "tester", PrintForm.LogbookSeverity_ENUM.Warning, "Title", "Message",
+                                                                    invertBlackAndWhite:=True, includeFormCaption:=False))
         Assert.Equal({"author", "title", "keywords", "severity", "image", "text"}, entry.Elements().Select(Function(e) e.Name.LocalName))
         Assert.Equal("tester|Title|Software|WARN|Message", String.Join("|", entry.Element("author").Value, entry.Element("title").Value,
             entry.Element("keywords").Value, entry.Element("severity").Value, entry.Element("text").Value))
-        Using image As Image = Image.FromStream(New MemoryStream(Convert.FromBase64String(entry.Element("image").Value)))
+        Using image As New Bitmap(New MemoryStream(Convert.FromBase64String(entry.Element("image").Value)))
             Assert.Equal(Imaging.ImageFormat.Jpeg.Guid, image.RawFormat.Guid)
+            ' Inverted: the black square at the client area's top left is white, the white background black.
+            Assert.True(image.GetPixel(10, 10).R > 200 AndAlso image.GetPixel(150, 70).R < 50)
         End Using
     End Sub
 

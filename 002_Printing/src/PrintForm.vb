@@ -87,7 +87,7 @@ Public Class PrintForm : Implements IDisposable
     ''' options.
     ''' </summary>
     Private myPrinterSettings As PrinterSettings = Nothing
-    Private formScreenshot As Bitmap = Nothing
+    Friend formScreenshot As Bitmap = Nothing
     Private selectedPrintMode As PrintMode_ENUM = PrintMode_ENUM.FitToPageIfLarger
     Friend invertBlackAndWhiteState As Boolean = False
     Friend includeFormCaption As Boolean = True
@@ -120,6 +120,9 @@ Public Class PrintForm : Implements IDisposable
         ' Must be set before GrabScreen, which reads it to choose the capture area.
         Me.includeFormCaption = includeFormCaption
         GrabScreen()
+        If invertBlackAndWhiteState = True Then
+            InvertBlackAndWhitePixels()
+        End If
 
         'Set default parameters
         If IsNothing(title) Then
@@ -208,14 +211,6 @@ Public Class PrintForm : Implements IDisposable
                         'Use settings from the last print job
                         pdlg.PrinterSettings = myPrinterSettings
                     End If
-                    ' Margins are in hundredths of an inch, so the default of 100 is one inch.
-                    ' They are set after the saved settings are restored, so these arguments
-                    ' override the last job's margins each time.
-                    pdlg.PrinterSettings.DefaultPageSettings.Margins.Left = leftMargin
-                    pdlg.PrinterSettings.DefaultPageSettings.Margins.Top = topMargin
-                    pdlg.PrinterSettings.DefaultPageSettings.Margins.Right = rightMargin
-                    pdlg.PrinterSettings.DefaultPageSettings.Margins.Bottom = bottomMargin
-                    pdlg.PrinterSettings.DefaultPageSettings.Landscape = landscape
 
                     ' The form owns the dialog, so the dialog stays in front of it.
                     If pdlg.ShowDialog(Me.formToPrint) = DialogResult.OK Then
@@ -228,14 +223,16 @@ Public Class PrintForm : Implements IDisposable
                         ' Leaving inside the Using blocks still disposes pd.
                         Exit Sub 'No printing is required if the user does not choose OK on the dialog
                     End If
-                Else
-                    ' With no dialog, the margins go to the default printer's page settings.
-                    pd.PrinterSettings.DefaultPageSettings.Margins.Left = leftMargin
-                    pd.PrinterSettings.DefaultPageSettings.Margins.Top = topMargin
-                    pd.PrinterSettings.DefaultPageSettings.Margins.Right = rightMargin
-                    pd.PrinterSettings.DefaultPageSettings.Margins.Bottom = bottomMargin
-                    pd.PrinterSettings.DefaultPageSettings.Landscape = landscape
                 End If
+
+                ' Margins are in hundredths of an inch, so the default of 100 is one inch.
+                ' They go to the document's own page settings, which it prints with, after the
+                ' printer is chosen, so these arguments override the last job's margins each time.
+                pd.DefaultPageSettings.Margins.Left = leftMargin
+                pd.DefaultPageSettings.Margins.Top = topMargin
+                pd.DefaultPageSettings.Margins.Right = rightMargin
+                pd.DefaultPageSettings.Margins.Bottom = bottomMargin
+                pd.DefaultPageSettings.Landscape = landscape
 
                 'Set the document name
                 If IsNothing(docName) Then

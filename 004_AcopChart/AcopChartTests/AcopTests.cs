@@ -152,6 +152,20 @@ namespace AcopChart {
 			acop.updateScreen(0, true, new double[] {8}, 1, -1, null);
 			Assert.Equal(new double[] {3, 4, 5, 6, 7, 8}, acop.getHisto(0).y);
 			Assert.Equal(-7, acop.updateScreen(0, true, new double[7], 7, -1, null));
+			Assert.Equal(-1, acop.updateScreen(0, true, null, 1, -1, null));
+			Assert.Equal(new double[] {3, 4, 5, 6, 7, 8}, acop.getHisto(0).y);
+		}
+
+		[Fact]
+		public void AppendingWithoutMotionKeepsTheGapAheadOfTheNewestPoint() {
+			acop.LeadingEdgeGapSize=2;
+			Assert.Equal(0, acop.setData(0, range(10), null, Color.Blue));
+			AcopHisto h=acop.getHisto(0);
+			for(int i=0; i<3; ++i) {
+				acop.updateScreen(0, true, new double[] {100+i}, 1, -1, null);
+				Assert.Equal(range(10).Skip(3+i).Take(7-i).Concat(Enumerable.Range(100, i+1).Select(v => (double)v)), h.y.Take(8));
+				Assert.Equal(new[] {1, 1}, h.disable.Skip(8).Select(c => (int)c));
+			}
 		}
 
 		[Fact]
@@ -183,6 +197,9 @@ namespace AcopChart {
 			acop.loadAxis(1, 1, new double[] {5}, new[] {Color.Orange}, new[] {AcopConst.PS_SOLID}, new[] {3});
 			Assert.True(pixels(green)>acop.aFrame.histRect.Height);
 			Assert.True(pixels(orange)>acop.aFrame.histRect.Width);
+			// A line in entry 0's colour after one in another colour is drawn in its own colour.
+			acop.loadAxis(1, 3, new double[] {2, 5, 8}, new[] {Color.Orange, Color.Magenta, Color.Orange}, new[] {AcopConst.PS_SOLID, AcopConst.PS_SOLID, AcopConst.PS_SOLID}, new[] {3, 3, 3});
+			Assert.True(pixels(orange)>pixels(magenta));
 		}
 
 		[Fact]

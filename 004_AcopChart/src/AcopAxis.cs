@@ -135,7 +135,6 @@ namespace AcopChart {
 
 			int n,xstart,ystart;
 			double position;
-			Color color=penColor[0];
 			// Starts from the cached index-0 values; a pen is created only when entry k differs
 			// from the one last loaded.
 			getStroke(0,false);
@@ -150,7 +149,7 @@ namespace AcopChart {
 					continue;
 				
 				if( strokeWidth!=penWidth[k] || strokeStyle!=penStyle[k] ||
-				    color!=penColor[k])
+				    lastColor!=penColor[k])
 					getStroke(k,true);
 				
 				if( axisIndex==0 ) {

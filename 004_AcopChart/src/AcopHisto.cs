@@ -865,6 +865,11 @@ namespace AcopChart
 			else if (startpos != nextPos) // wrap over
 				scroll = 1;
 
+			// Refused before anything changes, so the trace stays as it was.
+			int copyableInput = getArrayLength(dy);
+			if (copyableInput <= 0)
+				return (copyableInput - 1);
+
 			prevPos = nextPos;
 
 			if (AppendFlag) {
@@ -879,7 +884,7 @@ namespace AcopChart
 				if (moving == 0) // no scroll
 				{
 					if ((startpos >= npoints) // out of range.  wrap over it
-						 || ((startpos + count) > npoints)) // Data will be wrap the data buffer
+						 || ((startpos + count + gaps) > npoints)) // Data and the gap will wrap the data buffer
 					{
 						if (gaps != 0) disHisto(npoints - gaps, npoints);
 						// circular buffer
@@ -933,11 +938,6 @@ namespace AcopChart
 			}
 
 			// reset count if the copying buffer is going to be larger than it
-			int copyableInput = getArrayLength(dy);
-			if (copyableInput <= 0) {
-				if (AppendFlag) nextPos = prevPos;
-				return (copyableInput - 1);
-			}
 			if (copyableInput < (count - startpos))
 				count = startpos + copyableInput;
 
