@@ -9,7 +9,6 @@ Public Class PrintFormTests
     Private ReadOnly form As New Form With {.Text = "Printing test", .ClientSize = New Size(200, 100), .BackColor = Color.White,
                                             .StartPosition = FormStartPosition.Manual, .Location = New Point(40, 40)}
     Private ReadOnly pdfFolder As String = Path.Combine(Environment.GetEnvironmentVariable("HOME"), "PDF")
-    Private ReadOnly screenshotField As FieldInfo = GetType(PrintForm).GetField("formScreenshot", BindingFlags.NonPublic Or BindingFlags.Instance)
 
     Public Sub New()
         ' A black square in the top-left corner of a white client area.
@@ -68,10 +67,6 @@ Public Class PrintFormTests
             If inner IsNot Nothing Then Return inner
         Next
         Return Nothing
-    End Function
-
-    Private Function Screenshot(ByVal printer As PrintForm) As Bitmap
-        Return CType(screenshotField.GetValue(printer), Bitmap)
     End Function
 
     Private Shared Function Pixels(ByVal image As Bitmap) As Integer()
@@ -134,7 +129,7 @@ Public Class PrintFormTests
         Dim own As Integer()() = {False, True}.Select(Function(caption)
                                                            Dim reference As New PrintForm(form) With {.includeFormCaption = caption}
                                                            reference.GrabScreen()
-                                                           Return Pixels(Screenshot(reference))
+                                                           Return Pixels(reference.formScreenshot)
                                                        End Function).ToArray()
         Dim shown As Color
         Dim uninverted, withCaption As Integer()
@@ -142,16 +137,16 @@ Public Class PrintFormTests
         ' The dialog stays where it opens, over the form.
         WhenDialogOpens(Of PrintPreviewDialogSelectSettings)(Sub(preview)
                             Application.DoEvents()
-                            shown = Screenshot(printer).GetPixel(10, 10)
+                            shown = printer.formScreenshot.GetPixel(10, 10)
                             overlapping = preview.Controls.Cast(Of Control)().Count(Function(c) c IsNot preview.PrintPreviewControl AndAlso c.Bounds.IntersectsWith(preview.PrintPreviewControl.Bounds))
                             Dim counter As PrintPageEventHandler = Sub(s, e) pages += 1
                             AddHandler preview.Document.PrintPage, counter
                             preview.invertCheckBox.Checked = False
                             Application.DoEvents()
-                            uninverted = Pixels(Screenshot(printer))
+                            uninverted = Pixels(printer.formScreenshot)
                             preview.captionCheckBox.Checked = True
                             Application.DoEvents()
-                            withCaption = Pixels(Screenshot(printer))
+                            withCaption = Pixels(printer.formScreenshot)
                             preview.Close()
                         End Sub)
         ' Without the caption the capture is the client area, so (10, 10) lies in the black square.
@@ -201,7 +196,7 @@ Public Class PrintFormTests
         Using g As Graphics = Graphics.FromImage(capture)
             g.Clear(Color.Black)
         End Using
-        screenshotField.SetValue(printer, capture)
+        printer.formScreenshot = capture
         GetType(PrintForm).GetField("selectedPrintMode", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(printer, mode)
         Dim page As New Bitmap(1000, 1200)
         Dim pageGraphics As Graphics = Graphics.FromImage(page)
@@ -236,7 +231,7 @@ Public Class PrintFormTests
         For i As Integer = 0 To colors.Length - 1
             capture.SetPixel(i, 0, colors(i))
         Next
-        screenshotField.SetValue(printer, capture)
+        printer.formScreenshot = capture
         printer.InvertBlackAndWhitePixels()
         Dim expected As Color() = {Color.White, Color.Black, colors(2), colors(3), colors(4)}
         Assert.Equal(expected.Select(Function(c) c.ToArgb()), Enumerable.Range(0, colors.Length).Select(Function(i) capture.GetPixel(i, 0).ToArgb()))

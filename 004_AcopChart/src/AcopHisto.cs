@@ -832,7 +832,6 @@ namespace AcopChart
 			int i, j, l, m, n, count, startpos;
 			double tmp;
 			int dispflag;
-			int prevPos;
 			int scroll;
 			int drawStart, drawStop;
 			int xArrayChanged;
@@ -869,8 +868,6 @@ namespace AcopChart
 			int copyableInput = getArrayLength(dy);
 			if (copyableInput <= 0)
 				return (copyableInput - 1);
-
-			prevPos = nextPos;
 
 			if (AppendFlag) {
 				// truncate the end of the data
