@@ -51,4 +51,14 @@ Public Class PrintPreviewDialogSelectSettings
         PrintPreviewControl.InvalidatePreview()
     End Sub
 
+    ' The kept captures are freed with the dialog, as PrintForm frees each screenshot it replaces.
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing Then
+            For Each capture As Bitmap In captures.Values
+                capture.Dispose()
+            Next
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
 End Class
