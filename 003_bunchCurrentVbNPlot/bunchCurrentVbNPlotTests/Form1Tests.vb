@@ -2,7 +2,7 @@ Imports System.IO
 
 ''' <summary>
 ''' The bunch-current client as the program joins it: Form1 shown, and Button1 linking to the
-''' bunch-scope stand-in server, which runs in the test process.
+''' bunch-scope stand-in server, which runs as its own program, as README starts it.
 ''' </summary>
 Public Class Form1Tests
     Implements IDisposable
@@ -57,13 +57,25 @@ Public Class Form1Tests
     <Fact>
     Public Sub Button1LinksAndPlotsAll80SamplesEverySecond()
         Environment.SetEnvironmentVariable("TINE_REGISTRY", Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()))
-        BunchScope.Program.Start()
-        form.Button1.PerformClick()
-        Assert.True(WaitFor(Function() TraceValues().Length = 80 AndAlso TraceValues().All(Function(v) v > 0)))
-        Dim first As Double() = TraceValues()
-        Assert.All(first, Sub(v) Assert.InRange(v, 0.0, 10.0))
-        Assert.True(WaitFor(Function() Not TraceValues().SequenceEqual(first)))
-        Assert.Equal(80, TraceValues().Length)
+        ' The server's threads stay out of the test process, whose domain Mono can't always unload with them.
+        Dim start As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BunchScope.exe")) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True}
+        start.EnvironmentVariables("TINE_REGISTRY") = Environment.GetEnvironmentVariable("TINE_REGISTRY")
+        Using server As Process = Process.Start(start)
+            Try
+                ' It prints its line once its registry entry is written.
+                Assert.StartsWith("BunchScope serving", server.StandardOutput.ReadLine())
+                form.Button1.PerformClick()
+                Assert.True(WaitFor(Function() TraceValues().Length = 80 AndAlso TraceValues().All(Function(v) v > 0)))
+                Dim first As Double() = TraceValues()
+                Assert.All(first, Sub(v) Assert.InRange(v, 0.0, 10.0))
+                Assert.True(WaitFor(Function() Not TraceValues().SequenceEqual(first)))
+                Assert.Equal(80, TraceValues().Length)
+            Finally
+                server.Kill()
+                server.WaitForExit()
+            End Try
+        End Using
     End Sub
 
 End Class
