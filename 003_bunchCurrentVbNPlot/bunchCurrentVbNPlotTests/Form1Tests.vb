@@ -60,7 +60,6 @@ Public Class Form1Tests
         ' The server's threads stay out of the test process, whose domain Mono can't always unload with them.
         Dim start As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BunchScope.exe")) With {
             .UseShellExecute = False, .RedirectStandardOutput = True}
-        start.EnvironmentVariables("TINE_REGISTRY") = Environment.GetEnvironmentVariable("TINE_REGISTRY")
         Using server As Process = Process.Start(start)
             Try
                 ' It prints its line once its registry entry is written.
