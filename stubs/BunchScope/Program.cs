@@ -35,17 +35,12 @@ namespace BunchScope
 			return trace;
 		}
 
-		/// <summary>Starts serving; the process then runs until it is stopped.</summary>
-		public static void Start()
+		/// <summary>Serves until the process is stopped.</summary>
+		public static void Main()
 		{
 			TKernel.InitializeServer();
 			new TEquipmentModule("", "BUNCHQM", 0, BunchHandler, null, null, 1000, null);
 			TKernel.StartServices();
-		}
-
-		public static void Main()
-		{
-			Start();
 			Console.WriteLine("BunchScope serving /PETRA/BunchScope/Bunch-1 BunchTrace.SCH");
 			Thread.Sleep(Timeout.Infinite);
 		}

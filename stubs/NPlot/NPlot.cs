@@ -102,10 +102,9 @@ namespace NPlot.Windows
 		public void Add(object drawable)
 		{
 			Drawables.Add(drawable);
-			LinePlot plot = drawable as LinePlot;
-			if (plot == null || plot.Points().Count == 0)
+			List<PointF> points = (drawable as LinePlot)?.Points();
+			if (points == null || points.Count == 0)
 				return;
-			List<PointF> points = plot.Points();
 			if (XAxis1 == null)
 				XAxis1 = RangeAxis(points.Min(p => p.X), points.Max(p => p.X));
 			if (YAxis1 == null)
