@@ -7,9 +7,10 @@ using System.Linq;
 namespace tine
 {
 	/// <summary>
-	/// A server's equipment module. Its names come from the exports file beside the program
-	/// (exports.txt: CONTEXT, SERVER, MODULE, PROPERTIES and DEVICES lines of the form KEY=a,b,c):
-	/// property ids are 1, 2, 3, ... and device numbers 0, 1, ... in file order.
+	/// A server's equipment module. Its names come from the exports file beside the program that
+	/// holds the handler, wherever a host loads it from (exports.txt: CONTEXT, SERVER, MODULE,
+	/// PROPERTIES and DEVICES lines of the form KEY=a,b,c): property ids are 1, 2, 3, ... and
+	/// device numbers 0, 1, ... in file order.
 	/// </summary>
 	public class TEquipmentModule
 	{
@@ -28,7 +29,7 @@ namespace tine
 		public TEquipmentModule(string exportName, string localName, int n, CallHandler handler,
 			FcnDispatch init, FcnDispatch background, int backgroundInterval, FcnDispatch exit)
 		{
-			Dictionary<string, string> exports = File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ExportsFile))
+			Dictionary<string, string> exports = File.ReadAllLines(Path.Combine(Path.GetDirectoryName(handler.Method.Module.Assembly.Location), ExportsFile))
 				.Where(l => l.Contains("=") && !l.StartsWith("#"))
 				.ToDictionary(l => l.Substring(0, l.IndexOf('=')).Trim(), l => l.Substring(l.IndexOf('=') + 1).Trim());
 			Context = exports["CONTEXT"];
