@@ -61,6 +61,7 @@ Public Class Form1
                     err = dout.PutData(sinbuf, devnr, NUM_VALUES, 0)
                     sineInfoTable(devnr).numberCalls += 1
                 End If
+                Return err
         End Select
 
         ' Since all property names may be translated into indexes by 
@@ -114,6 +115,7 @@ Public Class Form1
                     End If
                     If din.GetDataTag.CompareTo("SineInfo") <> 0 Then
                         err = tine.Error.INV_DATA_TAG
+                        Exit Select
                     End If
 
                     Dim tsi As SineInfo
@@ -137,6 +139,7 @@ Public Class Form1
                     End If
                     If dout.GetDataTag <> "SineInfo" Then
                         err = tine.Error.INV_DATA_TAG
+                        Exit Select
                     End If
                     If dout.GetDataArrayLength > 10 Then
                         dout.SetDataArrayLength(10)
@@ -166,7 +169,7 @@ Public Class Form1
         ampl = sineInfoTable(devnr).amplitude
         ' fill a new buffer 
         For cpt = 0 To NUM_VALUES - 1
-            k = (cpt + phase) Mod NUM_VALUES
+            k = (cpt + CInt(phase) Mod NUM_VALUES + NUM_VALUES) Mod NUM_VALUES
             sinbuf(devnr, k) = Rnd() * noise + Math.Sin(freq * cpt * 6.2832 / 1024) * ampl
         Next cpt
 #End Region

@@ -103,6 +103,19 @@ Public Class SineServerTests
     End Sub
 
     <Fact>
+    Public Sub AFractionalOrNegativePhaseShiftsTheSineByWholeSamplesWithinItsBuffer()
+        For Each phase As Single In {0.6F, -3.0F}
+            Dim settings As New Form1.SineInfo With {.amplitude = 100, .frequency = 1, .noise = 0, .phase = phase, .description = New Char(63) {}}
+            Assert.Equal(tine.Error.NONE, Write("SINEDEV_8", "Info", New TDataType({settings}), Access.Write))
+            server.updateSine(8)
+            Dim values As Single() = Sine("SINEDEV_8")
+            Dim shift As Integer = CInt(phase)
+            Assert.Equal(0.0, values((shift + 8192) Mod 8192), 3)
+            Assert.Equal(100 * Math.Sin(10 * 6.2832 / 1024), values((shift + 10 + 8192) Mod 8192), 3)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub APropertyTheHandlerDoesNotServeIsNotDefined()
         Assert.Equal(tine.Error.PROP_NOT_DEFINED, Read("SINEDEV_0", "Frequency", New TDataType(DataFormat.Float, 1, "", 0)))
     End Sub

@@ -170,10 +170,10 @@ Public Class PrintFormTests
 
     <Fact>
     Public Sub PrintToLogBookSendsOneXmlEntryToTheNamedPrinter()
-        Dim entry As XElement = LogbookEntry(Sub(p) p.PrintToLogBook("\\logbook-printer.example\lb", "tester", PrintForm.LogbookSeverity_ENUM.Warning, "Title", "Message",
+        Dim entry As XElement = LogbookEntry(Sub(p) p.PrintToLogBook("\\logbook-printer.example\lb", "tester & co", PrintForm.LogbookSeverity_ENUM.Warning, "Title <1>", "Message > 0 & more",
                                                                     invertBlackAndWhite:=True, includeFormCaption:=False))
         Assert.Equal({"author", "title", "keywords", "severity", "image", "text"}, entry.Elements().Select(Function(e) e.Name.LocalName))
-        Assert.Equal("tester|Title|Software|WARN|Message", String.Join("|", entry.Element("author").Value, entry.Element("title").Value,
+        Assert.Equal("tester & co|Title <1>|Software|WARN|Message > 0 & more", String.Join("|", entry.Element("author").Value, entry.Element("title").Value,
             entry.Element("keywords").Value, entry.Element("severity").Value, entry.Element("text").Value))
         Using image As New Bitmap(New MemoryStream(Convert.FromBase64String(entry.Element("image").Value)))
             Assert.Equal(Imaging.ImageFormat.Jpeg.Guid, image.RawFormat.Guid)

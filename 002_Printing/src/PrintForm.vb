@@ -139,8 +139,8 @@ Public Class PrintForm : Implements IDisposable
         Dim imageStream As IO.MemoryStream
         xmlString = "<?xml version=""1.0"" encoding=""UTF-8""?>" & Environment.NewLine &
                     "<entry>" & Environment.NewLine &
-                    "<author>" & author & "</author>" & Environment.NewLine &
-                    "<title>" & title & "</title>" & Environment.NewLine &
+                    "<author>" & Security.SecurityElement.Escape(author) & "</author>" & Environment.NewLine &
+                    "<title>" & Security.SecurityElement.Escape(title) & "</title>" & Environment.NewLine &
                     "<keywords>Software</keywords>" & Environment.NewLine
         ' The severity element is written only when the value maps to a name.
         If Not IsNothing(severityStr) Then
@@ -157,7 +157,7 @@ Public Class PrintForm : Implements IDisposable
         End If
         ' An empty string still writes an empty text element. Only Nothing leaves it out.
         If Not IsNothing(logMessage) Then
-            xmlString &= "<text>" & logMessage & "</text>" & Environment.NewLine
+            xmlString &= "<text>" & Security.SecurityElement.Escape(logMessage) & "</text>" & Environment.NewLine
         End If
         xmlString &= "</entry>"
 
@@ -469,6 +469,7 @@ Public Class PrintForm : Implements IDisposable
             Dim formScreenshotGraphicsContext As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(formScreenshot)
             ' Location is in screen coordinates only for a top-level form.
             formScreenshotGraphicsContext.CopyFromScreen(formToPrint.Location.X, formToPrint.Location.Y, 0, 0, formToPrint.Size)
+            formScreenshotGraphicsContext.Dispose()
         Else
             'Exclude the form's caption
             formScreenshot = New Bitmap(formToPrint.ClientRectangle.Width, formToPrint.ClientRectangle.Height, formGraphics)
@@ -486,7 +487,9 @@ Public Class PrintForm : Implements IDisposable
             ' Both handles must be released, or both Graphics objects stay locked.
             formGraphics.ReleaseHdc(hdcScreenshot)
             formScreenshotGraphicsContext.ReleaseHdc(hdcScreenshotGraphicsContext)
+            formScreenshotGraphicsContext.Dispose()
         End If
+        formGraphics.Dispose()
 
     End Sub
 #End Region

@@ -169,6 +169,36 @@ namespace AcopChart {
 		}
 
 		[Fact]
+		public void AnEmptyBufferTakesAppendedPointsAndAZeroScaleLeavesThemUnscaled() {
+			acop.XScale=0;
+			acop.YScale=0;
+			Assert.Equal(0, acop.setData(0, null, null, Color.Blue, null, null, 4));
+			AcopHisto h=acop.getHisto(0);
+			Assert.Equal(new[] {1, 1, 1, 1}, h.disable.Select(c => (int)c));
+			acop.updateScreen(0, true, new double[] {5}, 1, -1, new double[] {2});
+			Assert.Equal(new double[] {5, 2, 0}, new double[] {h.y[0], h.x[0], h.disable[0]});
+		}
+
+		[Fact]
+		public void ARasterHistogramSpansTheFrameAndHorizontalGridLinesReachItsRightEdge() {
+			acop.DisplayMode=AcopConst.mode_histogram_rastoring;
+			AcopFrame f=acop.aFrame;
+			f.histogramPosition=2;
+			// 40 scale units in 325 pixels, aligned right: the span starts past the frame's left edge.
+			Assert.Equal(0, acop.setData(0, range(40), null, Color.Blue));
+			Assert.Equal(new[] {5, f.histRect.Width}, new[] {f.xleft, f.xright});
+			acop.loadAxis(1, 1, new double[] {5}, new[] {Color.Orange}, new[] {AcopConst.PS_SOLID}, new[] {3});
+			using(Bitmap image=new Bitmap(acop.Width, acop.Height)) {
+				acop.DrawToBitmap(image, new Rectangle(0, 0, acop.Width, acop.Height));
+				int y=f.histRect.Y+(int)(f.histRect.Height-(5-acop.sca[1].min)/acop.sca[1].dispSize*f.histRect.Height);
+				Assert.True(orange(image.GetPixel(f.histRect.Right-3, y)));
+			}
+			// More points than pixels on a scale range under 2: the span is the whole frame.
+			Assert.Equal(0, acop.setData(0, range(1000), range(1000).Select(v => v/1000).ToArray(), Color.Blue));
+			Assert.Equal(new[] {0, f.histRect.Width}, new[] {f.xleft, f.xright});
+		}
+
+		[Fact]
 		public void ReadingBackGivesTheDataAsDrawnUpToADisabledPoint() {
 			acop.XShift=10;
 			acop.YScale=2;
@@ -178,6 +208,10 @@ namespace AcopChart {
 			Assert.Equal(new double[] {2, 4, 6, 0}, y);
 			Assert.Equal(new double[] {10, 11, 12, 0}, x);
 			Assert.Equal(-9, acop.getDrawnData(0, y, x, -1, 3));
+			// An x array shorter than the range takes what fits.
+			double[] shortX=new double[2];
+			Assert.Equal(3, acop.getDrawnData(0, y, shortX, -1, 0));
+			Assert.Equal(new double[] {10, 11}, shortX);
 		}
 
 		[Fact]

@@ -125,8 +125,10 @@ namespace AcopChart {
 			lastColor=penColor[i];
 			penIndex=i;
 			
-			if( creat )
+			if( creat ) {
+				axisStroke[i]?.Dispose();
 				axisStroke[i]=AcopConst.createStroke(lastColor, strokeWidth, strokeStyle);
+			}
 		}
 
 		protected internal void drawAxis(Graphics g) {
@@ -167,7 +169,7 @@ namespace AcopChart {
 					  (position-acop.sca[axisIndex].min)/acop.sca[axisIndex].dispSize*
 					  acop.aFrame.histRect.Height);
 					g.DrawLine(axisStroke[penIndex], acop.aFrame.xleft,n,
-						acop.aFrame.dxwidth,n);
+						acop.aFrame.xleft+acop.aFrame.dxwidth,n);
 				}
 			}
 		}

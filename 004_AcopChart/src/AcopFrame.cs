@@ -63,6 +63,10 @@ namespace AcopChart {
 						xright=histRect.Width-(nadjust-nadjust/2)-n;
 					}
 				}
+				else {
+					xleft=0;
+					xright=histRect.Width;
+				}
 			}
 			else {
 				xleft=0;

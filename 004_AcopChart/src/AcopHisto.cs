@@ -766,7 +766,7 @@ namespace AcopChart
 				if (i < (count - startpos)) i += startpos;
 				else i = count;
 				if (Xarray is string[]) {
-					for (int j = startpos; j < count; j++) {
+					for (int j = startpos; j < count && j - startpos < ((string[])Xarray).Length; j++) {
 						i = j - startpos;
 						int k = j < npoints ? j : j - npoints;
 						if (xlab != null)
@@ -775,7 +775,7 @@ namespace AcopChart
 							((string[])Xarray)[i] = k.ToString();
 					}
 				} else {
-					copyArray(x, Xarray, startpos, count, npoints, 0);
+					copyArray(x, Xarray, startpos, i, npoints, 0);
 				}
 			}
 			return count - startpos;
@@ -951,7 +951,8 @@ namespace AcopChart
 				m = l < npoints ? l : l - npoints;
 				if (Math.Abs(saveYShift) > AcopConst.zero_check)
 					y[m] += saveYShift;
-				y[m] *= saveYScale;
+				if (Math.Abs(saveYScale) > AcopConst.zero_check)
+					y[m] *= saveYScale;
 
 				//============   take care of the data requalification   =============== vvv
 				// replace the value if the data is in the new revived region
@@ -1014,7 +1015,8 @@ namespace AcopChart
 
 					if (Math.Abs(saveXShift) > AcopConst.zero_check)
 						x[i] += saveXShift;
-					x[i] *= saveXScale;
+					if (Math.Abs(saveXScale) > AcopConst.zero_check)
+						x[i] *= saveXScale;
 				}
 
 				// new if the X axis increasingly monotonically
@@ -1523,8 +1525,8 @@ namespace AcopChart
 
 			if (arrpoints < npoints) {
 				for (i = arrpoints; i < arraySizeData; i++) {
-					y[i] = y[arrpoints - 1];
-					x[i] = x[arrpoints - 1];
+					y[i] = arrpoints > 0 ? y[arrpoints - 1] : 0;
+					x[i] = arrpoints > 0 ? x[arrpoints - 1] : x[i];
 					disable[i] = (char)1;
 					disFlag++;
 				}
