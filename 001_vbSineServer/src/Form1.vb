@@ -44,7 +44,6 @@ Public Class Form1
     Public Function sineqm(ByVal dev As String, ByVal prp As String, _
             ByVal dout As tine.TDataType, ByVal din As tine.TDataType, ByVal acc As UInt16, _
             ByVal eqm As tine.TEquipmentModule) As Integer
-#Region "sineqm"
 
         Dim err, devnr As Integer
         Dim ampl As Single
@@ -93,7 +92,7 @@ Public Class Form1
                 ' netpack does not support built-in C type packing so
                 ' we have to construct arrays differently 
                 If (dout.GetDataArrayLength > 0) Then
-                    For i1 = 0 To 9
+                    For i1 = 0 To NUM_DEVICES - 1
                         sinbuf1(i1) = sineInfoTable(i1).amplitude
                         err = dout.PutData(sinbuf1, NUM_DEVICES, devnr)
 
@@ -141,8 +140,8 @@ Public Class Form1
                         err = tine.Error.INV_DATA_TAG
                         Exit Select
                     End If
-                    If dout.GetDataArrayLength > 10 Then
-                        dout.SetDataArrayLength(10)
+                    If dout.GetDataArrayLength > NUM_DEVICES Then
+                        dout.SetDataArrayLength(NUM_DEVICES)
                     End If
                     err = dout.PutData(sineInfoTable, NUM_DEVICES, devnr)
                 End If
@@ -152,11 +151,9 @@ Public Class Form1
         End Select
 
         Return err
-#End Region
     End Function
 
     Public Sub updateSine(ByVal devnr As Integer)
-#Region "updateSine"
         Dim cpt As Integer
         Dim k As Integer
         Dim ampl As Single
@@ -172,22 +169,18 @@ Public Class Form1
             k = (cpt + CInt(phase) Mod NUM_VALUES + NUM_VALUES) Mod NUM_VALUES
             sinbuf(devnr, k) = Rnd() * noise + Math.Sin(freq * cpt * 6.2832 / 1024) * ampl
         Next cpt
-#End Region
     End Sub
 
     Public Sub sinbkg()
-#Region "sinbkg"
         Dim devnr As Integer
-        For devnr = 0 To 9
+        For devnr = 0 To NUM_DEVICES - 1
             updateSine(devnr)
         Next devnr
-#End Region
     End Sub
 
     Public Sub sinini()
-#Region "sinini"
         Dim s As String
-        For i As Integer = 0 To 9
+        For i As Integer = 0 To NUM_DEVICES - 1
             sineInfoTable(i).amplitude = 256
             sineInfoTable(i).frequency = 1
             sineInfoTable(i).phase = 0
@@ -198,17 +191,13 @@ Public Class Form1
                 sineInfoTable(i).description(j) = s.Chars(j)
             Next j
         Next i
-#End Region
     End Sub
 
     Public Sub sinexi()
-#Region "sinexi"
         Console.WriteLine("server stopping")
-#End Region
     End Sub
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-#Region "Form_Load"
 
         ' initialize the API 
         TKernel.InitializeServer()
@@ -228,7 +217,6 @@ Public Class Form1
         ' finally, start all activities
         TKernel.StartServices()
 
-#End Region
     End Sub
 
 End Class
