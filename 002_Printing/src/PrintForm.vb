@@ -424,7 +424,7 @@ Public Class PrintForm : Implements IDisposable
         'A color with an ARGB value of 0 is transparent. 
         'A transparent Color structure can be created using the GetAlpha, GetRed, GetGreen, or GetBlue methods of an image, or by setting the A, R, G, and B properties of an existing Color structure to 0.
 
-        'Empirically, the bitmap mds contains true blacks and whites, as well as some other colors (background, flattened alpha artifacts). Thus, we need to convert white pixels to true black and vice versa.
+        'Empirically, the screenshot contains true blacks and whites, as well as some other colors (background, flattened alpha artifacts). Thus, we need to convert white pixels to true black and vice versa.
 
         'We double-loop through the columns and rows of pixels and process the black and white pixels; other colors (greens, purples, blues, etc) are ignored.
 
@@ -436,11 +436,11 @@ Public Class PrintForm : Implements IDisposable
 
                 If currentPixelColor.R = 0 And currentPixelColor.G = 0 And currentPixelColor.B = 0 Then
                     'Color the pixel white in the ARGB colorspace
-                    formScreenshot.SetPixel(currentX, currentY, Color.FromArgb(0, 0, 0).White)
+                    formScreenshot.SetPixel(currentX, currentY, Color.White)
 
                 ElseIf currentPixelColor.R = 255 And currentPixelColor.G = 255 And currentPixelColor.B = 255 Then
                     'Color the pixel black in the ARGB colorspace
-                    formScreenshot.SetPixel(currentX, currentY, Color.FromArgb(0, 0, 0).Black)
+                    formScreenshot.SetPixel(currentX, currentY, Color.Black)
 
                 End If
             Next currentY
