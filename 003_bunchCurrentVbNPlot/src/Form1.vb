@@ -90,7 +90,7 @@ Public Class Form1
         tnull = New TDataType(IntPtr.Zero)
 
         currLink = New TLink()
-        Dim test As Integer = currLink.Attach("/PETRA/BunchScope/Bunch-1", "BunchTrace.SCH", tdt, tnull, 1, 1000, cb, 2, 0, IntPtr.Zero)
+        currLink.Attach("/PETRA/BunchScope/Bunch-1", "BunchTrace.SCH", tdt, tnull, 1, 1000, cb, 2, 0, IntPtr.Zero)
 
     End Sub
 
