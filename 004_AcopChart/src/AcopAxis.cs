@@ -2,9 +2,7 @@ namespace AcopChart {
 	using System;
 	using Color = System.Drawing.Color;
 	using Graphics = System.Drawing.Graphics;
-	using Image = System.Drawing.Image;
 	using Pen = System.Drawing.Pen;
-	using Stroke = System.Drawing.Pen;
 
 	/// <summary>
 	/// Draws extra grid lines at user-chosen positions along one axis; axisIndex 0 gives vertical
@@ -135,7 +133,7 @@ namespace AcopChart {
 			if( !axisON || npoints<=0 )
 				return;
 
-			int n,xstart,ystart;
+			int n;
 			double position;
 			// Starts from the cached index-0 values; a pen is created only when entry k differs
 			// from the one last loaded.

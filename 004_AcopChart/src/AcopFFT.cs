@@ -1,11 +1,5 @@
 namespace AcopChart {
 	using System;
-	using Drawing = System.Drawing;
-	using DrawingPoint = System.Drawing.Point;
-	using DrawingRect = System.Drawing.Rectangle;
-	using Graphics = System.Drawing.Graphics;
-	using Color = System.Drawing.Color;
-	using Pen = System.Drawing.Pen;
 	
 	//**
 	// routines for FFT computation
@@ -22,7 +16,6 @@ namespace AcopChart {
 		private int data_size, half_size;
 		private int ary_size;
 		private int reverseFFT;
-		private float q_wert;
 		private float[] q_array,f_array;
 		private float[] adr0_r, adr0_i, adr1_r, adr1_i;
 
@@ -88,7 +81,6 @@ namespace AcopChart {
 				}
 			}
 			if( k!=0 ) {
-				f_array[n_points-1]=0;
 				f_array[n_points-1]=0;
 			}
 			

@@ -1,9 +1,7 @@
 namespace AcopChart {
 	using System;
 	using Drawing = System.Drawing;
-	using Graphics = System.Drawing.Graphics;
 	using Color = System.Drawing.Color;
-	using Pen = System.Drawing.Pen;
 
 	/** This class controls the frame, which is the main plotting area.
 	 */

@@ -2267,12 +2267,7 @@ namespace AcopChart
 					}
 				}
 			} else if (dismode == AcopConst.mode_histogram || dismode == AcopConst.mode_histogram_rastoring) {
-				int big_if;
-				if ((errWindowEnable == false) &&
-					 (tagHist == 0 || acop.m_tagging == false)) {
-					big_if = 0;
-				} else big_if = 1;
-				xpoly = big_if != 0;
+				xpoly = errWindowEnable || (tagHist != 0 && acop.m_tagging);
 				for (i = 0; i < npoints; i++) {
 					if (dispOn[i] != 0) {
 						if (xpoly) {
@@ -2303,12 +2298,7 @@ namespace AcopChart
 					}
 				}
 			} else if (dismode == AcopConst.mode_dots) {
-				int big_if;
-				if ((errWindowEnable == false) &&
-					 (tagHist == 0 || acop.m_tagging == false)) {
-					big_if = 0;
-				} else big_if = 1;
-				xpoly = big_if != 0;
+				xpoly = errWindowEnable || (tagHist != 0 && acop.m_tagging);
 				for (i = 0; i < npoints; i++)
 					if (dispOn[i] != 0) {
 						if (xpoly) {
@@ -2343,12 +2333,7 @@ namespace AcopChart
 						  ix[i], 13);
 				}
 			} else if (dismode == AcopConst.mode_status) {
-				int big_if;
-				if ((errWindowEnable == false) &&
-					  (tagHist == 0 || acop.m_tagging == false)) {
-					big_if = 0;
-				} else big_if = 1;
-				xpoly = big_if != 0;
+				xpoly = errWindowEnable || (tagHist != 0 && acop.m_tagging);
 				int strLen1 = (int)(g.MeasureString("X", ANNOTATION_FONT).Width) / 2;
 				for (i = 0; i < npoints; i++) {
 					{
@@ -2365,12 +2350,7 @@ namespace AcopChart
 					}
 				}
 			} else if (dismode == AcopConst.mode_rectangle) {
-				int big_if;
-				if ((errWindowEnable == false) &&
-					 (tagHist == 0 || acop.m_tagging == false)) {
-					big_if = 0;
-				} else big_if = 1;
-				xpoly = big_if != 0;
+				xpoly = errWindowEnable || (tagHist != 0 && acop.m_tagging);
 				for (i = 0; i < npoints; i++)
 					if (dispOn[i] != 0) {
 						if (xpoly) {
@@ -2401,12 +2381,7 @@ namespace AcopChart
 						}
 					}
 			} else if (dismode == AcopConst.mode_circle) {
-				int big_if;
-				if ((errWindowEnable == false) &&
-					 (tagHist == 0 || acop.m_tagging == false)) {
-					big_if = 0;
-				} else big_if = 1;
-				xpoly = big_if != 0;
+				xpoly = errWindowEnable || (tagHist != 0 && acop.m_tagging);
 				for (i = 0; i < npoints; i++)
 					if (dispOn[i] != 0) {
 						if (xpoly) {
@@ -2638,7 +2613,6 @@ namespace AcopChart
 			if ( yFlag )
 			{
 				double rms = getYDataRms( yFlag );
-				avg = getYDataMean( yFlag );
 				return Math.Sqrt( rms*rms - avg*avg );
 			}
 			else
