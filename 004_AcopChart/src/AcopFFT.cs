@@ -405,16 +405,16 @@ namespace AcopChart {
 					}
 					else {
 						if( flag==0 )
-							adr0_r[n+i]=adr0_r[n+i]+(float)(q_array[j]*wert_y);
+							adr0_r[n+i]=adr0_r[n+i]+q_array[j]*wert_y;
 						else
-							adr1_r[n+i]=adr1_r[n+i]+(float)(q_array[j]*wert_y);
+							adr1_r[n+i]=adr1_r[n+i]+q_array[j]*wert_y;
 					}
 
 					if( (reverseFFT==0 && now_data!=2) || (reverseFFT!=0 && data_size!=now_data) ) {
 						if( flag==0 )
-							adr0_i[n+i]=adr0_i[n+i]+(float)(q_array[j]*wert_x);
+							adr0_i[n+i]=adr0_i[n+i]+q_array[j]*wert_x;
 						else
-							adr1_i[n+i]=adr1_i[n+i]+(float)(q_array[j]*wert_x);
+							adr1_i[n+i]=adr1_i[n+i]+q_array[j]*wert_x;
 					}
 					
 					if( reverseFFT!=0 && j!=0 ) {
@@ -423,29 +423,29 @@ namespace AcopChart {
 						if(!(j==half_size && data_size%2==0)) {
 							if( mirrored==0 ) {
 								if (flag==0)
-									adr0_r[n+i]=adr0_r[n+i]-(float)(q_array[j+half_size]*wert_x);
+									adr0_r[n+i]=adr0_r[n+i]-q_array[j+half_size]*wert_x;
 								else
-									adr1_r[n+i]=adr1_r[n+i]-(float)(q_array[j+half_size]*wert_x);
+									adr1_r[n+i]=adr1_r[n+i]-q_array[j+half_size]*wert_x;
 							}
 							else {
 								if (flag==0)
-									adr0_r[n+i]=adr0_r[n+i]+(float)(q_array[j+half_size]*wert_x);
+									adr0_r[n+i]=adr0_r[n+i]+q_array[j+half_size]*wert_x;
 								else
-									adr1_r[n+i]=adr1_r[n+i]+(float)(q_array[j+half_size]*wert_x);
+									adr1_r[n+i]=adr1_r[n+i]+q_array[j+half_size]*wert_x;
 							}
 							
 							if( data_size!=now_data ) {
 								if( mirrored==0 ) {
 									if( flag==0 )
-										adr0_i[n+i]=adr0_i[n+i]+(float)(q_array[j+half_size]*wert_y);
+										adr0_i[n+i]=adr0_i[n+i]+q_array[j+half_size]*wert_y;
 									else
-										adr1_i[n+i]=adr1_i[n+i]+(float)(q_array[j+half_size]*wert_y);
+										adr1_i[n+i]=adr1_i[n+i]+q_array[j+half_size]*wert_y;
 								}
 								else {
 									if( flag==0 )
-										adr0_i[n+i]=adr0_i[n+i]-(float)(q_array[j+half_size]*wert_y);
+										adr0_i[n+i]=adr0_i[n+i]-q_array[j+half_size]*wert_y;
 									else
-										adr1_i[n+i]=adr1_i[n+i]-(float)(q_array[j+half_size]*wert_y);
+										adr1_i[n+i]=adr1_i[n+i]-q_array[j+half_size]*wert_y;
 								}
 							}
 						}

@@ -717,7 +717,7 @@ namespace AcopChart
 				  penColor != acop.keepColor) ? 1 : 0;
 
 			penWidth = acop.keepWidth;
-			halfWidth = (int)(penWidth / 2);
+			halfWidth = penWidth / 2;
 			penStyle = acop.keepStyle;
 			penColor = acop.keepColor;
 
@@ -1009,7 +1009,7 @@ namespace AcopChart
 					count = startpos + l;
 
 				copyArray(x, dx, startpos, count, npoints, 1);
-				i = (int)l;
+				i = l;
 				for (l = startpos; l < count; l++) {
 					i = l < npoints ? l : l - npoints;
 
@@ -1399,7 +1399,7 @@ namespace AcopChart
 				ANNOTATION_STRING_BRUSH = new SolidBrush(penColor);
 				stroke = AcopConst.createStroke(c, penWidth, penStyle);
 			}
-			halfWidth = (int)(acop.drawWidth / 2);
+			halfWidth = acop.drawWidth / 2;
 			xaryFlag = 0;
 
 			//	leading edge
@@ -1500,7 +1500,7 @@ namespace AcopChart
 					xlab[i] = xlabel[i];
 				}
 			}
-			max = arrpoints < npoints ? (int)arrpoints : (int)npoints;
+			max = arrpoints < npoints ? arrpoints : npoints;
 			copyArray(y, dy, 0, max, max, 1);
 			acop.averagingScaling(y, 0, npoints, hisIndex);
 
@@ -1615,9 +1615,9 @@ namespace AcopChart
 				drawChanges(fFT);
 			}
 
-			nextPos = (int)(disFlag < npoints ? npoints : 0);
+			nextPos = disFlag < npoints ? npoints : 0;
 			if (arrpoints < npoints && disFlag == (npoints - arrpoints))
-				nextPos = (int)arrpoints;
+				nextPos = arrpoints;
 			return 0;
 		}
 
@@ -1678,7 +1678,7 @@ namespace AcopChart
 				imy[i] = (int)((acop.aFrame.histRect.Height)-
 								((temp-(acop.sca[1].min))*(acop.aFrame.histRect.Height)/(acop.sca[1].dispSize)));
 				if(imy[i] < 0) imy[i] = -20;
-				else if(imy[i] > acop.aFrame.histRect.Height) imy[i] = (int)(acop.aFrame.histRect.Height+20);
+				else if(imy[i] > acop.aFrame.histRect.Height) imy[i] = acop.aFrame.histRect.Height+20;
 			}
 		}
 
@@ -1753,8 +1753,8 @@ namespace AcopChart
 					ux_or = a > acop.sca[0].max;
 					uy_ok = b < acop.sca[n].min;
 					uy_or = b > acop.sca[n].max;
-					if (ix[distTransPos] < (-acop.aFrame.histRect.Width * 4)) ix[distTransPos] = (int)(-acop.aFrame.histRect.Width * 4);
-					else if (ix[distTransPos] > (acop.aFrame.histRect.Width * 4)) ix[distTransPos] = (int)(acop.aFrame.histRect.Width * 4);
+					if (ix[distTransPos] < (-acop.aFrame.histRect.Width * 4)) ix[distTransPos] = -acop.aFrame.histRect.Width * 4;
+					else if (ix[distTransPos] > (acop.aFrame.histRect.Width * 4)) ix[distTransPos] = acop.aFrame.histRect.Width * 4;
 					if (dismode != AcopConst.mode_polyline) {
 						if (dismode == AcopConst.mode_barline) {
 							dispxOn[distTransPos] = (ux_ok || ux_or) ? 0 : 1;
@@ -1781,7 +1781,7 @@ namespace AcopChart
 						if (disable[distTransPos] != 0) dispOn[distTransPos] = 0;
 						if (dismode == AcopConst.mode_histogram || dismode == AcopConst.mode_histogram_rastoring) {
 							if (iy[distTransPos] < 0) iy[distTransPos] = -20;
-							else if (iy[distTransPos] > acop.aFrame.histRect.Height) iy[distTransPos] = (int)(acop.aFrame.histRect.Height + 20);
+							else if (iy[distTransPos] > acop.aFrame.histRect.Height) iy[distTransPos] = acop.aFrame.histRect.Height + 20;
 						}
 					} else // polyline mode
 					{
@@ -1882,7 +1882,7 @@ namespace AcopChart
 														 (acop.aFrame.histRect.Height) + (acop.sca[1].min);
 			if (acop.sca[0].log != 0) userPoint[0] = Math.Pow(10, userPoint[0]);
 			if (acop.sca[1].log != 0) userPoint[1] = Math.Pow(10, userPoint[1]);
-			return getIndex((int)(point.X));
+			return getIndex(point.X);
 		}
 
 		protected internal double maxOf(double[] arr)
@@ -1993,14 +1993,14 @@ namespace AcopChart
 						}
 					}
 				}
-				wrapindex = (int)(a == npoints ? 0 : a);
+				wrapindex = a == npoints ? 0 : a;
 				if (indModify == 1) {
-					if (a != npoints) wraphigh = -(int)(wrapindex + 1);
+					if (a != npoints) wraphigh = -(wrapindex + 1);
 				} else {
 					if (finalfind != -1) {
-						wraphigh = (int)finalfind;
+						wraphigh = finalfind;
 						if (finalfind < (npoints - 1) && a != npoints)
-							wraphigh = (int)(a == (finalfind + 1) ? finalfind : finalfind + 1);
+							wraphigh = a == (finalfind + 1) ? finalfind : finalfind + 1;
 						wraphigh++;
 					}
 				}
@@ -2207,7 +2207,7 @@ namespace AcopChart
 					if (l >= npoints) l = 0;
 					if (disable[l] == 0 && disable[i] == 0) {
 						if (disBarHisto != 0) {
-							k = ix[i] + (int)((ix[l] - ix[i]) / 2);
+							k = ix[i] + (ix[l] - ix[i]) / 2;
 							if (barlineColorFilled == 0) {
 								g.DrawLine(stroke, ix[i], iy[i], k, iy[i]);
 								g.DrawLine(stroke, k, iy[i], k, iy[l]);
@@ -2215,14 +2215,14 @@ namespace AcopChart
 							} else if (barlineColorFilled < 0) {
 								g.FillRectangle(ANNOTATION_STRING_BRUSH,
 									  ix[i], iy[i],
-									  (int)(k - ix[i]), (int)acop.aFrame.histRect.Height - iy[i]);
+									  k - ix[i], acop.aFrame.histRect.Height - iy[i]);
 								g.FillRectangle(ANNOTATION_STRING_BRUSH,
 									  k, iy[l],
-									  ix[l] - k, (int)acop.aFrame.histRect.Height - iy[l]);
+									  ix[l] - k, acop.aFrame.histRect.Height - iy[l]);
 							} else {
 								g.FillRectangle(ANNOTATION_STRING_BRUSH,
 									  ix[i], 0,
-									  (int)(k - ix[i]), iy[i]);
+									  k - ix[i], iy[i]);
 								g.FillRectangle(ANNOTATION_STRING_BRUSH,
 									  k, 0,
 									  ix[l] - k, iy[l]);
@@ -2346,7 +2346,7 @@ namespace AcopChart
 						g.DrawString("X",
 							  ANNOTATION_FONT,
 							  ANNOTATION_STRING_BRUSH,
-							  (int)ix[i] - strLen1, (int)acop.histRoundRect.Height);
+							  ix[i] - strLen1, acop.histRoundRect.Height);
 					}
 				}
 			} else if (dismode == AcopConst.mode_rectangle) {
@@ -2461,13 +2461,13 @@ namespace AcopChart
 
 			for (i = 0; i < npoints; i++) {
 				if (dispOn[i] != 0) {
-					mary = (int)((acop.m_marker == 2) ? imy[i] : iy[i]);
-					marx = (int)ix[i];
+					mary = (acop.m_marker == 2) ? imy[i] : iy[i];
+					marx = ix[i];
 					if (acop.m_markerMode == 0) {
 						if (mary > 0 && mary < acop.aFrame.histRect.Height) {
 							g.DrawLine(usePen,
-								  (int)(marx - acop.m_markerWidth), mary,
-								  (int)(marx + acop.m_markerWidth), mary);
+								  marx - acop.m_markerWidth, mary,
+								  marx + acop.m_markerWidth, mary);
 						}
 					} else {
 						if ((markerMode & 1) != 0) {
@@ -2479,8 +2479,8 @@ namespace AcopChart
 							tmp = (int)((acop.aFrame.histRect.Width) * markerPercentX);
 							if (tmp < 1) tmp = 1;
 							g.DrawLine(usePen,
-								  (int)(marx - tmp), mary,
-								  (int)(marx + tmp), mary);
+								  marx - tmp, mary,
+								  marx + tmp, mary);
 
 						}
 						if ((markerMode & 2) != 0) {
