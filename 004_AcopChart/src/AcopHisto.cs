@@ -142,7 +142,7 @@ namespace AcopChart
 			nfi.NumberDecimalSeparator = ".";
 		}
 
-		protected int calcDetermination(double[] matrix, int dimens, double[] pOut)
+		protected int calcDeterminant(double[] matrix, int dimens, double[] pOut)
 		{
 			int i, j, k, pivot;
 			double factor;
@@ -183,7 +183,7 @@ namespace AcopChart
 			double[] tmp = new double[] { 0 };
 			int x, y;
 			int count = 0;
-			count = calcDetermination(matDiv, n, det);
+			count = calcDeterminant(matDiv, n, det);
 			if (count == 0) {
 				for (x = 0; x < n; x++) {
 
@@ -192,7 +192,7 @@ namespace AcopChart
 					for (y = 0; y < n; y++)
 						matTmp[y * n + x] = vector[y];
 
-					count = calcDetermination(matTmp, n, tmp);
+					count = calcDeterminant(matTmp, n, tmp);
 					if (count != 0) break;
 					result[x] = tmp[0] / det[0];
 
@@ -338,10 +338,10 @@ namespace AcopChart
 			return ret;
 		}
 
-		protected int drawChanges(int flag)
+		protected int applyStatisticOrFit(int flag)
 		{
 			double A, B, C, D;
-			double[] result, result1, det;
+			double[] result, result1, prevStep;
 			int ret = 0;
 			int i, j;
 			int trynum, divCount;
@@ -359,7 +359,7 @@ namespace AcopChart
 				//allocate temp memory
 				result = new double[20];
 				result1 = new double[20];
-				det = new double[20];
+				prevStep = new double[20];
 				divcounter = new int[20];
 				for (i = 0; i < 20; i++) result[i] = 0;
 				ret = curveFit(npoints, x, y, flag, result);
@@ -394,9 +394,9 @@ namespace AcopChart
 						for (i = 0; i < 3; i++) {
 							if (trynum == 0) {
 								divcounter[i] = 0;
-							} else if (Math.Abs(result[i]) > Math.Abs(det[i])) divcounter[i] = 0;
+							} else if (Math.Abs(result[i]) > Math.Abs(prevStep[i])) divcounter[i] = 0;
 							else divcounter[i] += 1;
-							det[i] = result[i];
+							prevStep[i] = result[i];
 						}
 						for (i = 0; i < 3; i++)
 							result[i] = result1[i] + result[i];
@@ -481,9 +481,9 @@ namespace AcopChart
 						for (i = 0; i < 4; i++) {
 							if (trynum == 0) {
 								divcounter[i] = 0;
-							} else if (Math.Abs(result[i]) > Math.Abs(det[i])) divcounter[i] = 0;
+							} else if (Math.Abs(result[i]) > Math.Abs(prevStep[i])) divcounter[i] = 0;
 							else divcounter[i] += 1;
-							det[i] = result[i];
+							prevStep[i] = result[i];
 						}
 						for (i = 0; i < 4; i++)
 							result[i] = result1[i] + result[i];
@@ -992,10 +992,10 @@ namespace AcopChart
 			}
 
 			if (fFT > 0 && fFT <= AcopConst.FFT_RI_INVERSE) {
-				double[] fftARr = new double[3];
-				fftARr[1] = 0.5;
-				fftARr[2] = 12;
-				acopfft.fFT(npoints, y, y, fftARr, fFT);
+				double[] maxPerCut = new double[3];
+				maxPerCut[1] = 0.5;
+				maxPerCut[2] = 12;
+				acopfft.fFT(npoints, y, y, maxPerCut, fFT);
 			}
 
 			if (AppendFlag && edgeMode != 0) {
@@ -1029,7 +1029,7 @@ namespace AcopChart
 				dispflag = 1;
 			}
 			if (fFT > AcopConst.FFT_RI_INVERSE) {
-				drawChanges(fFT);
+				applyStatisticOrFit(fFT);
 			}
 
 			if (!acop.aFrame.drawFlag && acop.m_lock == 0)
@@ -1088,16 +1088,16 @@ namespace AcopChart
 				int in_dispflag;
 				int xmax, tmpMax;
 				int xmax1 = 0;
-				int xExt = 0;
-				int yExt = 0;
-				double undercur = 0;
-				double undercur2, selected;
-				double undermax2 = 0;
-				double smaller2 = 0;
-				double xmax3 = 0;
-				double xmax4 = 0;
-				double undercur3 = 0;
-				int xmax5 = 0;
+				int prevXOn = 0;
+				int prevYOn = 0;
+				double curX = 0;
+				double curY, selected;
+				double prevX = 0;
+				double prevY = 0;
+				double firstSmaller = 0;
+				double firstBigger = 0;
+				double firstCurX = 0;
+				int firstXmax1 = 0;
 
 				startIndex[0] = drawStart;
 				if (drawStop > npoints || drawStop < drawStart) {
@@ -1119,48 +1119,48 @@ namespace AcopChart
 
 					for (i = startIndex[n] == 0 ? 0 : startIndex[n] - 1; i < (stopIndex[n] == npoints ? stopIndex[n] : stopIndex[n] + 1); i++) {
 						if (acop.sca[1].log != 0)
-							undercur2 = Math.Log(AcopConst.log_check(y[i])) / Math.Log(10.0);
+							curY = Math.Log(AcopConst.log_check(y[i])) / Math.Log(10.0);
 						else
-							undercur2 = y[i];
+							curY = y[i];
 
-						undercur = correctWrapPosition(i);
-						ix[i] = ((int)((undercur - (acop.sca[0].min)) / (acop.sca[0].dispSize) * (acop.aFrame.dxwidth) + (acop.aFrame.xleft) + 0.01));
-						iy[i] = (int)((acop.aFrame.histRect.Height) - (undercur2 - (acop.sca[1].min)) * (acop.aFrame.histRect.Height) / acop.sca[1].dispSize);
+						curX = correctWrapPosition(i);
+						ix[i] = ((int)((curX - (acop.sca[0].min)) / (acop.sca[0].dispSize) * (acop.aFrame.dxwidth) + (acop.aFrame.xleft) + 0.01));
+						iy[i] = (int)((acop.aFrame.histRect.Height) - (curY - (acop.sca[1].min)) * (acop.aFrame.histRect.Height) / acop.sca[1].dispSize);
 
 						if (i < startIndex[n]) {
 							if (disable[i] == 0 && (dismode == AcopConst.mode_barline ? dispxOn[i] : dispOn[i]) != 0) {
-								undermax = undercur;
+								undermax = curX;
 								in_dispflag = 1;
 							}
 						} else if (i < stopIndex[n]) {
-							bool DisableX = undercur < acop.sca[0].min;
-							bool DisableXRight = undercur > acop.sca[0].max;
-							bool DisableY = undercur2 < acop.sca[1].min;
-							bool DisableYBottom = undercur2 > acop.sca[1].max;
+							bool belowXMin = curX < acop.sca[0].min;
+							bool aboveXMax = curX > acop.sca[0].max;
+							bool belowYMin = curY < acop.sca[1].min;
+							bool aboveYMax = curY > acop.sca[1].max;
 
 							if (dismode != AcopConst.mode_polyline) {
 								if (dismode == AcopConst.mode_barline) {
-									dispxOn[i] = (DisableX || DisableXRight) ? 0 : 1;
-									dispyOn[i] = (DisableY || DisableYBottom) ? 0 : 1;
+									dispxOn[i] = (belowXMin || aboveXMax) ? 0 : 1;
+									dispyOn[i] = (belowYMin || aboveYMax) ? 0 : 1;
 
 									if (i != (startIndex[n] == 0 ? 0 : startIndex[n] - 1)) {
-										if (((dispxOn[i] == 0) && (xExt == 0) && ((DisableX && undermax2 > acop.sca[0].max) || ((undermax2 < acop.sca[0].min) && (DisableXRight != false))) && (yExt != 0)) ||
-											 ((dispyOn[i] == 0) && (yExt == 0) && ((DisableY && smaller2 > acop.sca[1].max) || ((smaller2 < acop.sca[1].min) && (DisableYBottom != false))) && (dispxOn[i] != 0))) {
+										if (((dispxOn[i] == 0) && (prevXOn == 0) && ((belowXMin && prevX > acop.sca[0].max) || ((prevX < acop.sca[0].min) && (aboveXMax != false))) && (prevYOn != 0)) ||
+											 ((dispyOn[i] == 0) && (prevYOn == 0) && ((belowYMin && prevY > acop.sca[1].max) || ((prevY < acop.sca[1].min) && (aboveYMax != false))) && (dispxOn[i] != 0))) {
 											dispxOn[i] = 1;
 											dispyOn[i] = 1;
 										}
 									}
-									xExt = dispxOn[i];
-									yExt = dispyOn[i];
-									undermax2 = undercur;
-									smaller2 = undercur2;
+									prevXOn = dispxOn[i];
+									prevYOn = dispyOn[i];
+									prevX = curX;
+									prevY = curY;
 									dispOn[i] = dispxOn[i] * dispyOn[i];
 								} else if (dismode == AcopConst.mode_dots ||
 									  dismode == AcopConst.mode_rectangle ||
 									  dismode == AcopConst.mode_circle ||
 									  dismode == AcopConst.mode_annotation) {
-									dispOn[i] = (DisableX || DisableXRight || DisableY || DisableYBottom) ? 0 : 1;
-								} else dispOn[i] = (DisableX || DisableXRight) ? 0 : 1; //mode histogram or mode polyline
+									dispOn[i] = (belowXMin || aboveXMax || belowYMin || aboveYMax) ? 0 : 1;
+								} else dispOn[i] = (belowXMin || aboveXMax) ? 0 : 1; //mode histogram or mode polyline
 								if (disable[i] != 0) dispOn[i] = 0;
 								if (dismode == AcopConst.mode_histogram || dismode == AcopConst.mode_histogram_rastoring) {
 									if (iy[i] < 0) iy[i] = -20;
@@ -1171,10 +1171,10 @@ namespace AcopChart
 								dispOn[i] = (disable[i] == 0) ? 1 : 0;
 								if (dispOn[i] != 0) {
 									dispxOn[i] = 0;
-									if (DisableX) dispxOn[i] |= 1;
-									if (DisableXRight) dispxOn[i] |= 2;
-									if (DisableY) dispxOn[i] |= 4;
-									if (DisableYBottom) dispxOn[i] |= 8;
+									if (belowXMin) dispxOn[i] |= 1;
+									if (aboveXMax) dispxOn[i] |= 2;
+									if (belowYMin) dispxOn[i] |= 4;
+									if (aboveYMax) dispxOn[i] |= 8;
 
 									if (dispxOn[i] == 0) {
 										if (dispyOn[i] == 0) {
@@ -1193,54 +1193,54 @@ namespace AcopChart
 							// a non monotonic X array is drawn as a whole range
 							if (dispflag != 0 && xaryFlag <= 1 && in_dispflag == 1) {
 								if (xaryFlag == 1) {
-									if (undermax < undercur) xaryFlag = 2;
-								} else if (undermax > undercur) xaryFlag = 2;
+									if (undermax < curX) xaryFlag = 2;
+								} else if (undermax > curX) xaryFlag = 2;
 							}
 							if (i == startIndex[n] && xaryFlag <= 1) {
 								if (in_dispflag == 1) {
 									if (xaryFlag == 1) {
-										selected = undermax > undercur ? undermax : undercur;
-										if (undermax > undercur) undermax = undercur;
+										selected = undermax > curX ? undermax : curX;
+										if (undermax > curX) undermax = curX;
 									} else {
-										selected = undermax < undercur ? undermax : undercur;
-										if (undermax < undercur) undermax = undercur;
+										selected = undermax < curX ? undermax : curX;
+										if (undermax < curX) undermax = curX;
 									}
 								} else {
-									undermax = undercur;
+									undermax = curX;
 									in_dispflag = 1;
-									selected = undercur;
+									selected = curX;
 								}
 								xmax1 = (int)((selected - (acop.sca[0].min)) / (acop.sca[0].dispSize) * (acop.aFrame.dxwidth) + (acop.aFrame.xleft) + 0.01);
 							}
 							if ((dismode == AcopConst.mode_barline ? dispxOn[i] : dispOn[i]) != 0) {
 								if (xaryFlag == 1) {
-									if (undermax > undercur) undermax = undercur;
-								} else if (undermax < undercur) undermax = undercur;
+									if (undermax > curX) undermax = curX;
+								} else if (undermax < curX) undermax = curX;
 							}
 						} else if (disable[i] == 0) {
 							if ((dismode == AcopConst.mode_barline ? dispxOn[i] : dispOn[i]) != 0) {
 								if (xaryFlag <= 1) {
-									if (xaryFlag == 1 ? undermax < undercur : undermax > undercur)
-										undercur = undermax;
+									if (xaryFlag == 1 ? undermax < curX : undermax > curX)
+										curX = undermax;
 								}
 								if (dispflag != 0 && xaryFlag <= 1 && in_dispflag == 1) {
 									if (xaryFlag == 1) {
-										if (undermax < undercur) xaryFlag = 2;
-									} else if (undermax > undercur) xaryFlag = 2;
+										if (undermax < curX) xaryFlag = 2;
+									} else if (undermax > curX) xaryFlag = 2;
 								}
 							}
 						}
 
 						if (disable[i] == 0 && (dismode == AcopConst.mode_barline ? dispxOn[i] : dispOn[i]) != 0) {
-							if (undercur < smaller) smaller = undercur;
-							if (undercur > bigger) bigger = undercur;
+							if (curX < smaller) smaller = curX;
+							if (curX > bigger) bigger = curX;
 						}
 					}
 					if (indexNumber == 2 && n == 0) {
-						xmax3 = smaller;
-						xmax4 = bigger;
-						undercur3 = undercur;
-						xmax5 = xmax1;
+						firstSmaller = smaller;
+						firstBigger = bigger;
+						firstCurX = curX;
+						firstXmax1 = xmax1;
 					}
 				}
 
@@ -1251,12 +1251,12 @@ namespace AcopChart
 
 				for (n = (indexNumber - 1); n >= 0; n--) {
 					if (indexNumber == 2 && n == 0) {
-						smaller = xmax3;
-						bigger = xmax4;
-						undercur = undercur3;
-						xmax1 = xmax5;
+						smaller = firstSmaller;
+						bigger = firstBigger;
+						curX = firstCurX;
+						xmax1 = firstXmax1;
 					}
-					if (xaryFlag <= 1) xmax = (int)((undercur - (acop.sca[0].min)) / (acop.sca[0].dispSize) * (acop.aFrame.dxwidth) + (acop.aFrame.xleft) + 0.01);
+					if (xaryFlag <= 1) xmax = (int)((curX - (acop.sca[0].min)) / (acop.sca[0].dispSize) * (acop.aFrame.dxwidth) + (acop.aFrame.xleft) + 0.01);
 					else {
 						xmax1 = (int)((smaller - (acop.sca[0].min)) / (acop.sca[0].dispSize) * (acop.aFrame.dxwidth) + (acop.aFrame.xleft) + 0.01);
 						xmax = (int)((bigger - (acop.sca[0].min)) / (acop.sca[0].dispSize) * (acop.aFrame.dxwidth) + (acop.aFrame.xleft) + 0.01);
@@ -1606,13 +1606,13 @@ namespace AcopChart
 			fFT = acop.FFT;
 			if ((fFT > 0) && (fFT <= AcopConst.FFT_RI_INVERSE)) {
 				if (acopfft == null) acopfft = new AcopFFT();
-				double[] fftARr = new double[3];
-				fftARr[1] = 0.5;
-				fftARr[2] = 12;
-				acopfft.fFT(npoints, y, y, fftARr, fFT);
+				double[] maxPerCut = new double[3];
+				maxPerCut[1] = 0.5;
+				maxPerCut[2] = 12;
+				acopfft.fFT(npoints, y, y, maxPerCut, fFT);
 
 			} else if (fFT > AcopConst.FFT_RI_INVERSE) {
-				drawChanges(fFT);
+				applyStatisticOrFit(fFT);
 			}
 
 			nextPos = disFlag < npoints ? npoints : 0;
@@ -1705,11 +1705,11 @@ namespace AcopChart
 		{
 			double a, b;
 			int i, start, stop, n;
-			bool ux_ok, ux_or, uy_ok, uy_or;
-			int fux = 0;
-			int fuy = 0;
-			double undermax2 = 0;
-			double smaller2 = 0;
+			bool belowXMin, aboveXMax, belowYMin, aboveYMax;
+			int prevXOn = 0;
+			int prevYOn = 0;
+			double prevX = 0;
+			double prevY = 0;
 			string textStr;
 			string headStr = "";
 			n = bindSecondaryY ? 2 : 1;
@@ -1749,35 +1749,35 @@ namespace AcopChart
 					a = correctWrapPosition(distTransPos);
 					ix[distTransPos] = ((int)((a - (acop.sca[0].min)) / (acop.sca[0].dispSize) * (acop.aFrame.dxwidth) + (acop.aFrame.xleft) + 0.01));
 					iy[distTransPos] = (int)((acop.aFrame.histRect.Height) - (b - (acop.sca[n].min)) * (acop.aFrame.histRect.Height) / (acop.sca[n].dispSize));
-					ux_ok = a < acop.sca[0].min;
-					ux_or = a > acop.sca[0].max;
-					uy_ok = b < acop.sca[n].min;
-					uy_or = b > acop.sca[n].max;
+					belowXMin = a < acop.sca[0].min;
+					aboveXMax = a > acop.sca[0].max;
+					belowYMin = b < acop.sca[n].min;
+					aboveYMax = b > acop.sca[n].max;
 					if (ix[distTransPos] < (-acop.aFrame.histRect.Width * 4)) ix[distTransPos] = -acop.aFrame.histRect.Width * 4;
 					else if (ix[distTransPos] > (acop.aFrame.histRect.Width * 4)) ix[distTransPos] = acop.aFrame.histRect.Width * 4;
 					if (dismode != AcopConst.mode_polyline) {
 						if (dismode == AcopConst.mode_barline) {
-							dispxOn[distTransPos] = (ux_ok || ux_or) ? 0 : 1;
-							dispyOn[distTransPos] = (uy_ok || uy_or) ? 0 : 1;
+							dispxOn[distTransPos] = (belowXMin || aboveXMax) ? 0 : 1;
+							dispyOn[distTransPos] = (belowYMin || aboveYMax) ? 0 : 1;
 
 							if (((wrapindex == npoints && distTransPos != 0) || (wrapindex != npoints && distTransPos != wrapindex))) {
-								if (((dispxOn[distTransPos] == 0) && (fux == 0) && ((ux_ok && undermax2 > acop.sca[0].max) || ((undermax2 < acop.sca[0].min) && (ux_or != false))) && (fuy != 0)) ||
-									 ((dispyOn[distTransPos] == 0) && (fuy == 0) && ((uy_ok && smaller2 > acop.sca[n].max) || ((smaller2 < acop.sca[n].min) && (uy_or != false))) && (dispxOn[distTransPos] != 0))) {
+								if (((dispxOn[distTransPos] == 0) && (prevXOn == 0) && ((belowXMin && prevX > acop.sca[0].max) || ((prevX < acop.sca[0].min) && (aboveXMax != false))) && (prevYOn != 0)) ||
+									 ((dispyOn[distTransPos] == 0) && (prevYOn == 0) && ((belowYMin && prevY > acop.sca[n].max) || ((prevY < acop.sca[n].min) && (aboveYMax != false))) && (dispxOn[distTransPos] != 0))) {
 									dispxOn[distTransPos] = 1;
 									dispyOn[distTransPos] = 1;
 								}
 							}
-							fux = dispxOn[distTransPos];
-							fuy = dispyOn[distTransPos];
-							undermax2 = a;
-							smaller2 = b;
+							prevXOn = dispxOn[distTransPos];
+							prevYOn = dispyOn[distTransPos];
+							prevX = a;
+							prevY = b;
 							dispOn[distTransPos] = dispxOn[distTransPos] * dispyOn[distTransPos];
 						} else if (dismode == AcopConst.mode_dots ||
 							 dismode == AcopConst.mode_rectangle ||
 							 dismode == AcopConst.mode_circle ||
 							 dismode == AcopConst.mode_annotation) {
-							dispOn[distTransPos] = (ux_ok || ux_or || uy_ok || uy_or) ? 0 : 1;
-						} else dispOn[distTransPos] = (ux_ok || ux_or) ? 0 : 1; //mode histogram or mode polyline
+							dispOn[distTransPos] = (belowXMin || aboveXMax || belowYMin || aboveYMax) ? 0 : 1;
+						} else dispOn[distTransPos] = (belowXMin || aboveXMax) ? 0 : 1; //mode histogram or mode polyline
 						if (disable[distTransPos] != 0) dispOn[distTransPos] = 0;
 						if (dismode == AcopConst.mode_histogram || dismode == AcopConst.mode_histogram_rastoring) {
 							if (iy[distTransPos] < 0) iy[distTransPos] = -20;
@@ -1789,10 +1789,10 @@ namespace AcopChart
 						if (dispOn[distTransPos] != 0) {
 							dispxOn[distTransPos] = 0;
 							dispyOn[distTransPos] = 0;
-							if (ux_ok) dispxOn[distTransPos] |= 1;
-							if (ux_or) dispxOn[distTransPos] |= 2;
-							if (uy_ok) dispxOn[distTransPos] |= 4;
-							if (uy_or) dispxOn[distTransPos] |= 8;
+							if (belowXMin) dispxOn[distTransPos] |= 1;
+							if (aboveXMax) dispxOn[distTransPos] |= 2;
+							if (belowYMin) dispxOn[distTransPos] |= 4;
+							if (aboveYMax) dispxOn[distTransPos] |= 8;
 
 							if (dispxOn[distTransPos] == 0) {
 								if (dispyOn[distTransPos] == 0 || index < 0) {
@@ -2067,7 +2067,7 @@ namespace AcopChart
 			int polyStart;
 			Color tagPen;
 			Color oldPen = penColor;
-			Boolean xpoly;
+			Boolean perPointColor;
 			Pen tagStroke = stroke;
 			SolidBrush tagBrush = new SolidBrush(oldPen);
 			if (acop.Visible == false) return;
@@ -2188,11 +2188,11 @@ namespace AcopChart
 				if (acop.wrapAround && (wrapindex != 0) && acop.sca[0].log == 0) {
 					i = npoints - 1;
 					if (dispOn[0] != 0 && dispOn[i] != 0 && (dispxOn[0] & dispxOn[i]) == 0) {
-						Boolean tmptmtmtmtmt = false;
+						Boolean connectEnds = false;
 						if (xaryFlag == 1) {
-							if (ix[0] <= ix[i]) tmptmtmtmtmt = true;
-						} else if (ix[0] >= ix[i]) tmptmtmtmtmt = true;
-						if (tmptmtmtmtmt) {
+							if (ix[0] <= ix[i]) connectEnds = true;
+						} else if (ix[0] >= ix[i]) connectEnds = true;
+						if (connectEnds) {
 							g.DrawLine(stroke,
 								  ix[0], iy[0],
 								  ix[i], iy[i]);
@@ -2267,10 +2267,10 @@ namespace AcopChart
 					}
 				}
 			} else if (dismode == AcopConst.mode_histogram || dismode == AcopConst.mode_histogram_rastoring) {
-				xpoly = errWindowEnable || (tagHist != 0 && acop.m_tagging);
+				perPointColor = errWindowEnable || (tagHist != 0 && acop.m_tagging);
 				for (i = 0; i < npoints; i++) {
 					if (dispOn[i] != 0) {
-						if (xpoly) {
+						if (perPointColor) {
 							tagPen = selTagErrPen(g, i, oldPen);
 							if (tagPen != oldPen) {
 								if (tagPen != penColor)
@@ -2298,10 +2298,10 @@ namespace AcopChart
 					}
 				}
 			} else if (dismode == AcopConst.mode_dots) {
-				xpoly = errWindowEnable || (tagHist != 0 && acop.m_tagging);
+				perPointColor = errWindowEnable || (tagHist != 0 && acop.m_tagging);
 				for (i = 0; i < npoints; i++)
 					if (dispOn[i] != 0) {
-						if (xpoly) {
+						if (perPointColor) {
 							tagPen = selTagErrPen(g, i, oldPen);
 							if (tagPen != oldPen) {
 								if (tagPen != penColor)
@@ -2333,11 +2333,11 @@ namespace AcopChart
 						  ix[i], 13);
 				}
 			} else if (dismode == AcopConst.mode_status) {
-				xpoly = errWindowEnable || (tagHist != 0 && acop.m_tagging);
+				perPointColor = errWindowEnable || (tagHist != 0 && acop.m_tagging);
 				int strLen1 = (int)(g.MeasureString("X", ANNOTATION_FONT).Width) / 2;
 				for (i = 0; i < npoints; i++) {
 					{
-						if (xpoly) {
+						if (perPointColor) {
 							tagPen = selTagErrPen(g, i, oldPen);
 							if (tagPen != oldPen) {
 								oldPen = tagPen;
@@ -2350,10 +2350,10 @@ namespace AcopChart
 					}
 				}
 			} else if (dismode == AcopConst.mode_rectangle) {
-				xpoly = errWindowEnable || (tagHist != 0 && acop.m_tagging);
+				perPointColor = errWindowEnable || (tagHist != 0 && acop.m_tagging);
 				for (i = 0; i < npoints; i++)
 					if (dispOn[i] != 0) {
-						if (xpoly) {
+						if (perPointColor) {
 							tagPen = selTagErrPen(g, i, oldPen);
 							if (tagPen != oldPen) {
 								if (tagPen != penColor)
@@ -2381,10 +2381,10 @@ namespace AcopChart
 						}
 					}
 			} else if (dismode == AcopConst.mode_circle) {
-				xpoly = errWindowEnable || (tagHist != 0 && acop.m_tagging);
+				perPointColor = errWindowEnable || (tagHist != 0 && acop.m_tagging);
 				for (i = 0; i < npoints; i++)
 					if (dispOn[i] != 0) {
-						if (xpoly) {
+						if (perPointColor) {
 							tagPen = selTagErrPen(g, i, oldPen);
 							if (tagPen != oldPen) {
 								if (tagPen != penColor)
