@@ -18,9 +18,8 @@ namespace AcopChart {
 		protected internal AcopFrame aFrame;
 		protected internal AcopHisto[] histo;
 		protected internal AcopAxis[] axis;
-		/// <summary>Shows the traces of the textbox mode; the traces reach it also as listTextBox.</summary>
+		/// <summary>Shows the traces of the textbox mode.</summary>
 		protected internal TextBox textArea;
-		protected internal TextBox listTextBox { get { return textArea; } }
 
 		// display
 		protected internal int displayMode, globalDisplayMode;

@@ -2074,11 +2074,11 @@ namespace AcopChart
 			if (displayON == 0) return; // no data?
 
 			if (dismode == AcopConst.mode_textbox) {
-				acop.listTextBox.Visible = true;
+				acop.textArea.Visible = true;
 				return;
 			}
 
-			acop.listTextBox.Visible = false;
+			acop.textArea.Visible = false;
 
 			if (dismode == AcopConst.mode_polyline) {
 				for (i = 0; i < npoints; i++) {
@@ -2404,7 +2404,7 @@ namespace AcopChart
 							  yextent * 2);
 					}
 			} else {
-				acop.listTextBox.Visible = true;
+				acop.textArea.Visible = true;
 			}
 			if (edgeMode != 0) {
 				drawLeadingEdgeMarker(g);
