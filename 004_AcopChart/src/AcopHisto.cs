@@ -2067,7 +2067,7 @@ namespace AcopChart
 			int polyStart;
 			Color tagPen;
 			Color oldPen = penColor;
-			Boolean perPointColor;
+			Boolean perPointColor = errWindowEnable || (tagHist != 0 && acop.m_tagging);
 			Pen tagStroke = stroke;
 			SolidBrush tagBrush = new SolidBrush(oldPen);
 			if (acop.Visible == false) return;
@@ -2267,7 +2267,6 @@ namespace AcopChart
 					}
 				}
 			} else if (dismode == AcopConst.mode_histogram || dismode == AcopConst.mode_histogram_rastoring) {
-				perPointColor = errWindowEnable || (tagHist != 0 && acop.m_tagging);
 				for (i = 0; i < npoints; i++) {
 					if (dispOn[i] != 0) {
 						if (perPointColor) {
@@ -2298,7 +2297,6 @@ namespace AcopChart
 					}
 				}
 			} else if (dismode == AcopConst.mode_dots) {
-				perPointColor = errWindowEnable || (tagHist != 0 && acop.m_tagging);
 				for (i = 0; i < npoints; i++)
 					if (dispOn[i] != 0) {
 						if (perPointColor) {
@@ -2333,7 +2331,6 @@ namespace AcopChart
 						  ix[i], 13);
 				}
 			} else if (dismode == AcopConst.mode_status) {
-				perPointColor = errWindowEnable || (tagHist != 0 && acop.m_tagging);
 				int strLen1 = (int)(g.MeasureString("X", ANNOTATION_FONT).Width) / 2;
 				for (i = 0; i < npoints; i++) {
 					{
@@ -2350,7 +2347,6 @@ namespace AcopChart
 					}
 				}
 			} else if (dismode == AcopConst.mode_rectangle) {
-				perPointColor = errWindowEnable || (tagHist != 0 && acop.m_tagging);
 				for (i = 0; i < npoints; i++)
 					if (dispOn[i] != 0) {
 						if (perPointColor) {
@@ -2381,7 +2377,6 @@ namespace AcopChart
 						}
 					}
 			} else if (dismode == AcopConst.mode_circle) {
-				perPointColor = errWindowEnable || (tagHist != 0 && acop.m_tagging);
 				for (i = 0; i < npoints; i++)
 					if (dispOn[i] != 0) {
 						if (perPointColor) {
