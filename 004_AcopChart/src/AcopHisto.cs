@@ -341,7 +341,7 @@ namespace AcopChart
 		protected int applyStatisticOrFit(int flag)
 		{
 			double A, B, C, D;
-			double[] result, result1, prevStep;
+			double[] result, lastResult, prevStep;
 			int ret = 0;
 			int i, j;
 			int trynum, divCount;
@@ -349,7 +349,7 @@ namespace AcopChart
 
 			double err;
 			int mode = 0;
-			int tryNum = 300;
+			int maxTries = 300;
 
 			if (flag > AcopConst.FFT_POLYNORM_QUARTIC_FIT || flag <= AcopConst.FFT_RI_INVERSE) return -1;
 
@@ -358,7 +358,7 @@ namespace AcopChart
 				curveFitResults[0] = flag;
 				//allocate temp memory
 				result = new double[20];
-				result1 = new double[20];
+				lastResult = new double[20];
 				prevStep = new double[20];
 				divcounter = new int[20];
 				for (i = 0; i < 20; i++) result[i] = 0;
@@ -382,8 +382,8 @@ namespace AcopChart
 					result[2] = 0;
 					err = 1e-10;
 
-					for (trynum = 0; trynum < tryNum; trynum++) {
-						Array.Copy(result, 0, result1, 0, 20);
+					for (trynum = 0; trynum < maxTries; trynum++) {
+						Array.Copy(result, 0, lastResult, 0, 20);
 						gaussianNonLinearFit(x, y, npoints, mode, result);
 
 						divCount = 0;
@@ -399,7 +399,7 @@ namespace AcopChart
 							prevStep[i] = result[i];
 						}
 						for (i = 0; i < 3; i++)
-							result[i] = result1[i] + result[i];
+							result[i] = lastResult[i] + result[i];
 
 						if (divCount == 3) break;
 					}
@@ -471,8 +471,8 @@ namespace AcopChart
 						Cmax = result[1];
 					}
 
-					for (trynum = 0; trynum < tryNum; trynum++) {
-						Array.Copy(result, 0, result1, 0, 20);
+					for (trynum = 0; trynum < maxTries; trynum++) {
+						Array.Copy(result, 0, lastResult, 0, 20);
 						gaussianNonLinearFit(x, y, npoints, mode, result);
 						divCount = 0;
 						for (i = 0; i < 4; i++) {
@@ -486,12 +486,12 @@ namespace AcopChart
 							prevStep[i] = result[i];
 						}
 						for (i = 0; i < 4; i++)
-							result[i] = result1[i] + result[i];
+							result[i] = lastResult[i] + result[i];
 
 						//judge the fit devation
 						if (divCount == 4) {
 							if (result[0] >= 0 && result[2] >= 0 && result[3] >= 0) break;
-							if (trynum >= (tryNum - 1)) break;
+							if (trynum >= (maxTries - 1)) break;
 							if (result[0] < 0) result[0] = Amax;
 							if (result[2] < 0) result[2] = -result[2];
 							if (result[3] < 0) result[3] = -result[3];
@@ -1302,8 +1302,8 @@ namespace AcopChart
 			int arraySizeData, arraySizeX, arraySizeDis;
 
 			int arrayForCopy, max, i;
-			int chg1 = 0;
-			int chg2 = 0;
+			int falling = 0;
+			int turns = 0;
 
 			if (ydata is string[]) {
 				arraySizeData = ((string[])ydata).Length;
@@ -1574,16 +1574,16 @@ namespace AcopChart
 				}
 
 				if ((dx != null) && i > 0) {
-					if (chg1 == 0) {
+					if (falling == 0) {
 						if (x[i] < x[i - 1]) {
-							chg2++;
-							if ((i != 1) && (chg2 == 1)) chg2++;
-							chg1 = 1;
+							turns++;
+							if ((i != 1) && (turns == 1)) turns++;
+							falling = 1;
 						}
 					} else {
 						if (x[i] > x[i - 1]) {
-							chg2++;
-							chg1 = 0;
+							turns++;
+							falling = 0;
 						}
 					}
 				}
@@ -1601,7 +1601,7 @@ namespace AcopChart
 			if (dx == null)
 				xaryFlag = (acop._XShift < 0) ? 1 : 0;
 			else
-				xaryFlag = chg2;
+				xaryFlag = turns;
 
 			fFT = acop.FFT;
 			if ((fFT > 0) && (fFT <= AcopConst.FFT_RI_INVERSE)) {
@@ -1921,30 +1921,30 @@ namespace AcopChart
 		{
 			int forceReset = 0;
 			double gapDist;
-			double tmp, tmp1;
+			double newXMax, newXMin;
 			if (npoints < 2) {
-				tmp = x[0] + 1;
-				tmp1 = x[0] - 1;
+				newXMax = x[0] + 1;
+				newXMin = x[0] - 1;
 			} else {
-				tmp = maxOf(x);
-				tmp1 = minOf(x);
+				newXMax = maxOf(x);
+				newXMin = minOf(x);
 				// no data
-				if (Math.Abs(tmp + 1.7e+308) < AcopConst.zero_check && 
+				if (Math.Abs(newXMax + 1.7e+308) < AcopConst.zero_check && 
 					 Math.Abs(originxmin + 1.7e+308) < AcopConst.zero_check && 
 					 Math.Abs(originxmax - 1.7e+308) < AcopConst.zero_check) {
 					forceReset = 1;
-					tmp = acop.sca[0].dispSize / 2 + 1;
-					tmp1 = tmp - 2;
+					newXMax = acop.sca[0].dispSize / 2 + 1;
+					newXMin = newXMax - 2;
 				}
-				gapDist = (tmp - tmp1) / 2 / (npoints - 1);
+				gapDist = (newXMax - newXMin) / 2 / (npoints - 1);
 				if (gapDist < AcopConst.zero_check) gapDist = 1;
-				tmp += gapDist;
-				tmp1 -= gapDist;
+				newXMax += gapDist;
+				newXMin -= gapDist;
 			}
-			if ((Math.Abs(tmp - originxmax) > AcopConst.zero_check) ||
-				 (Math.Abs(tmp1 - originxmin) > AcopConst.zero_check) || forceReset != 0) {
-				originxmax = tmp;
-				originxmin = tmp1;
+			if ((Math.Abs(newXMax - originxmax) > AcopConst.zero_check) ||
+				 (Math.Abs(newXMin - originxmin) > AcopConst.zero_check) || forceReset != 0) {
+				originxmax = newXMax;
+				originxmin = newXMin;
 				if (hisIndex == acop.m_histstart) {
 					acop.wrapxmin = originxmin;
 					acop.wrapxmax = originxmax;
