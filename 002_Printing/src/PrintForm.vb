@@ -1,5 +1,4 @@
 Imports System.Drawing.Imaging
-Imports Printing.PrintPreviewDialogSelectSettings
 Imports System.Drawing.Printing
 Imports System.Runtime.InteropServices
 
@@ -199,74 +198,72 @@ Public Class PrintForm : Implements IDisposable
         'Create a new Print Document
         Using pd As New PrintDocument()
             AddHandler pd.PrintPage, AddressOf PrintPage 'A print page handler for pd must be set
-            Using pd
 
-                'Set up the print dialog if appropriate
-                If useDefaultSettings = False Then
-                    Dim pdlg As New PrintDialog()
+            'Set up the print dialog if appropriate
+            If useDefaultSettings = False Then
+                Dim pdlg As New PrintDialog()
 
-                    'After the first print operation, use the previously specified printing parameters as the default for the next print operation
-                    'The PrintDocument on its own always uses a default settings on every execution of Print(), which resets you options from the previous run; don't use this class alone unless that's desired behaviour
-                    If IsNothing(myPrinterSettings) = False Then
-                        'Use settings from the last print job
-                        pdlg.PrinterSettings = myPrinterSettings
-                    End If
-
-                    ' The form owns the dialog, so the dialog stays in front of it.
-                    If pdlg.ShowDialog(Me.formToPrint) = DialogResult.OK Then
-                        'Grab the user's new choice of settings
-                        myPrinterSettings = pdlg.PrinterSettings
-                        ' The document needs the chosen settings so that the printer name test
-                        ' below sees the printer the user picked.
-                        pd.PrinterSettings = myPrinterSettings
-                    Else
-                        ' Leaving inside the Using blocks still disposes pd.
-                        Exit Sub 'No printing is required if the user does not choose OK on the dialog
-                    End If
+                'After the first print operation, use the previously specified printing parameters as the default for the next print operation
+                'The PrintDocument on its own always uses a default settings on every execution of Print(), which resets you options from the previous run; don't use this class alone unless that's desired behaviour
+                If IsNothing(myPrinterSettings) = False Then
+                    'Use settings from the last print job
+                    pdlg.PrinterSettings = myPrinterSettings
                 End If
 
-                ' Margins are in hundredths of an inch, so the default of 100 is one inch.
-                ' They go to the document's own page settings, which it prints with, after the
-                ' printer is chosen, so these arguments override the last job's margins each time.
-                pd.DefaultPageSettings.Margins.Left = leftMargin
-                pd.DefaultPageSettings.Margins.Top = topMargin
-                pd.DefaultPageSettings.Margins.Right = rightMargin
-                pd.DefaultPageSettings.Margins.Bottom = bottomMargin
-                pd.DefaultPageSettings.Landscape = landscape
-
-                'Set the document name
-                If IsNothing(docName) Then
-                    docName = formToPrint.Text
+                ' The form owns the dialog, so the dialog stays in front of it.
+                If pdlg.ShowDialog(Me.formToPrint) = DialogResult.OK Then
+                    'Grab the user's new choice of settings
+                    myPrinterSettings = pdlg.PrinterSettings
+                    ' The document needs the chosen settings so that the printer name test
+                    ' below sees the printer the user picked.
+                    pd.PrinterSettings = myPrinterSettings
+                Else
+                    ' Leaving inside the Using block still disposes pd.
+                    Exit Sub 'No printing is required if the user does not choose OK on the dialog
                 End If
-                If Not IsNothing(docName) Then
-                    pd.DocumentName = docName
-                End If
+            End If
 
-                'What type of printer is the selected printer
-                Dim selectedPrinterName As String = pd.PrinterSettings.PrinterName
-                ' Lower-casing makes the prefix test below ignore case.
-                selectedPrinterName = selectedPrinterName.ToLower
+            ' Margins are in hundredths of an inch, so the default of 100 is one inch.
+            ' They go to the document's own page settings, which it prints with, after the
+            ' printer is chosen, so these arguments override the last job's margins each time.
+            pd.DefaultPageSettings.Margins.Left = leftMargin
+            pd.DefaultPageSettings.Margins.Top = topMargin
+            pd.DefaultPageSettings.Margins.Right = rightMargin
+            pd.DefaultPageSettings.Margins.Bottom = bottomMargin
+            pd.DefaultPageSettings.Landscape = landscape
 
-                ' Logbook printers are recognised only by this name prefix. Such a job gets an
-                ' XML entry instead of a GDI+ page.
-                If selectedPrinterName.StartsWith("\\logbook-printer.example") Then
-                    'This is a logbook printer; print the contents of this object and return without normal printing
-                    PrintToLogBook(pd.PrinterSettings.PrinterName,
-                                  title:=docName,
-                                  severity:=LogbookSeverity_ENUM.Info,
-                                  includeScreenshot:=True,
-                                  invertBlackAndWhite:=invertBlackAndWhite,
-                                  includeFormCaption:=includeFormCaption
-                                  )
-                    ' PrintToLogBook captures the form again, so the bitmap taken above is
-                    ' replaced. pd.Print is never reached for these printers.
-                    Exit Sub
-                End If
+            'Set the document name
+            If IsNothing(docName) Then
+                docName = formToPrint.Text
+            End If
+            If Not IsNothing(docName) Then
+                pd.DocumentName = docName
+            End If
 
-                'Print!
-                pd.Print()
+            'What type of printer is the selected printer
+            Dim selectedPrinterName As String = pd.PrinterSettings.PrinterName
+            ' Lower-casing makes the prefix test below ignore case.
+            selectedPrinterName = selectedPrinterName.ToLower
 
-            End Using
+            ' Logbook printers are recognised only by this name prefix. Such a job gets an
+            ' XML entry instead of a GDI+ page.
+            If selectedPrinterName.StartsWith("\\logbook-printer.example") Then
+                'This is a logbook printer; print the contents of this object and return without normal printing
+                PrintToLogBook(pd.PrinterSettings.PrinterName,
+                              title:=docName,
+                              severity:=LogbookSeverity_ENUM.Info,
+                              includeScreenshot:=True,
+                              invertBlackAndWhite:=invertBlackAndWhite,
+                              includeFormCaption:=includeFormCaption
+                              )
+                ' PrintToLogBook captures the form again, so the bitmap taken above is
+                ' replaced. pd.Print is never reached for these printers.
+                Exit Sub
+            End If
+
+            'Print!
+            pd.Print()
+
         End Using
 
     End Sub
