@@ -1526,7 +1526,7 @@ namespace AcopChart
 			if (arrpoints < npoints) {
 				for (i = arrpoints; i < arraySizeData; i++) {
 					y[i] = arrpoints > 0 ? y[arrpoints - 1] : 0;
-					x[i] = arrpoints > 0 ? x[arrpoints - 1] : x[i];
+					if (arrpoints > 0) x[i] = x[arrpoints - 1];
 					disable[i] = (char)1;
 					disFlag++;
 				}
