@@ -48,7 +48,7 @@ Public Class Form1
         Dim err, devnr As Integer
         Dim ampl As Single
         Dim i1 As Integer
-        Dim sinbuf1(NUM_DEVICES) As Single
+        Dim amplitudes(NUM_DEVICES) As Single
         devnr = eqm.GetDeviceNumber(dev, prp)
         Dim prpndx As Integer = eqm.GetPropertyId(prp)
 
@@ -93,8 +93,8 @@ Public Class Form1
                 ' we have to construct arrays differently 
                 If (dout.GetDataArrayLength > 0) Then
                     For i1 = 0 To NUM_DEVICES - 1
-                        sinbuf1(i1) = sineInfoTable(i1).amplitude
-                        err = dout.PutData(sinbuf1, NUM_DEVICES, devnr)
+                        amplitudes(i1) = sineInfoTable(i1).amplitude
+                        err = dout.PutData(amplitudes, NUM_DEVICES, devnr)
 
                         If err <> tine.Error.NONE Then
                             Exit Select
