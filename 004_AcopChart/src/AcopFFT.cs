@@ -170,7 +170,7 @@ namespace AcopChart {
 		//------------------------------------------
 		private void c_fourier(int now_data, int n_call) {
 			int i,j,k;
-			int n,flag,mirrored;
+			int n,intoAdr1,mirrored;
 			float wert_x,wert_y;
 			int half=now_data/2;
 	
@@ -182,11 +182,11 @@ namespace AcopChart {
 				c_fourier(half,n_call+data_size/now_data);
 		  
 				i=now_data;
-				flag=0;
+				intoAdr1=0;
 				n=0;
 				if( data_size>now_data) {
 					if( n_call>=half_size/now_data )
-						flag=1;
+						intoAdr1=1;
 					n=n+i;
 				}
 		  
@@ -207,7 +207,7 @@ namespace AcopChart {
 					float sum_x=adr1_r[j+i]*wert_y+adr1_i[j+i]*wert_x;
 					float sum_y=-adr1_r[j+i]*wert_x+adr1_i[j+i]*wert_y;
 				
-					if( flag==0 ) {
+					if( intoAdr1==0 ) {
 						adr0_r[j+n]=(adr0_r[j+i]+sum_x)/2;
 						adr0_i[j+n]=(adr0_i[j+i]+sum_y)/2;
 						if( reverseFFT!=0) {
@@ -226,7 +226,7 @@ namespace AcopChart {
 					}
 					
 					if( data_size!=now_data || reverseFFT!=0 ) {
-						if( flag==0 ) {
+						if( intoAdr1==0 ) {
 							adr0_r[j+n+half]=(adr0_r[j+i]-sum_x)/2;
 							if( reverseFFT!=0 )
 								adr0_r[j+n+half]=adr0_r[j+n+half]*2;
@@ -237,7 +237,7 @@ namespace AcopChart {
 								adr1_r[j+n+half]=adr1_r[j+n+half]*2;
 						}
 						if( data_size!=now_data ) {
-							if( flag==0 ) {
+							if( intoAdr1==0 ) {
 								adr0_i[j+n+half]=(adr0_i[j+i]-sum_y)/2;
 								if( reverseFFT!=0 )
 									adr0_i[j+n+half]=adr0_i[j+n+half]*2;
@@ -276,9 +276,9 @@ namespace AcopChart {
 			//--------------------------------------------
 			// modified condition (now_data==2,3,...)
 			if( n_call*now_data*2<data_size )
-				flag=0;
+				intoAdr1=0;
 			else
-				flag=1;
+				intoAdr1=1;
 				
 			n=0;
 			if( data_size!=now_data )
@@ -286,7 +286,7 @@ namespace AcopChart {
 
 			if( data_size!=now_data && now_data==2 ) {
 				if( reverseFFT==0 ) {
-			  		if( flag==0 ) {
+			  		if( intoAdr1==0 ) {
 						adr0_r[n]=(q_array[n_call]+q_array[n_call+half_size])/2;
 				  		adr0_r[n+1]=(q_array[n_call]-q_array[n_call+half_size])/2;
 					}
@@ -308,7 +308,7 @@ namespace AcopChart {
 				else
 					k=0;
 				
-				if( flag==0 ) {
+				if( intoAdr1==0 ) {
 					adr0_r[n]=q_array[n_call]+q_array[j];
 					adr0_r[n+1]=q_array[n_call]-q_array[j];
 				}
@@ -319,7 +319,7 @@ namespace AcopChart {
 				
 				if( j+half_size<data_size) {
 					if( k==0 ) {
-						if( flag==0 ) {
+						if( intoAdr1==0 ) {
 							adr0_i[n]=q_array[j+half_size];
 							adr0_i[n+1]=-q_array[j+half_size];
 						}
@@ -329,7 +329,7 @@ namespace AcopChart {
 						}
 					}
 					else {
-						if( flag==0 ) {
+						if( intoAdr1==0 ) {
 							adr0_i[n]=-q_array[j+half_size];
 							adr0_i[n+1]=q_array[j+half_size];
 						}
@@ -341,7 +341,7 @@ namespace AcopChart {
 				}
 				
 				if( n_call!=0 ) {
-					if( flag==0 ) {
+					if( intoAdr1==0 ) {
 						adr0_i[n]=adr0_i[n]+q_array[n_call+half_size];
 						adr0_i[n+1]=adr0_i[n+1]+q_array[n_call+half_size];
 					}
@@ -367,7 +367,7 @@ namespace AcopChart {
 			wert_y=1;
 			wert_x=0;
 			for(i=0; i<half; ++i) {
-				if( flag==0 ) {
+				if( intoAdr1==0 ) {
 					adr0_r[n+i]=0;  adr0_i[n+i]=0;
 				}
 				else {
@@ -398,20 +398,20 @@ namespace AcopChart {
 						mirrored=0;
 					
 					if( i==0 || k==0 ) {
-						if( flag==0 )
+						if( intoAdr1==0 )
 							adr0_r[n+i]=adr0_r[n+i]+q_array[j];
 						else
 							adr1_r[n+i]=adr1_r[n+i]+q_array[j];
 					}
 					else {
-						if( flag==0 )
+						if( intoAdr1==0 )
 							adr0_r[n+i]=adr0_r[n+i]+q_array[j]*wert_y;
 						else
 							adr1_r[n+i]=adr1_r[n+i]+q_array[j]*wert_y;
 					}
 
 					if( (reverseFFT==0 && now_data!=2) || (reverseFFT!=0 && data_size!=now_data) ) {
-						if( flag==0 )
+						if( intoAdr1==0 )
 							adr0_i[n+i]=adr0_i[n+i]+q_array[j]*wert_x;
 						else
 							adr1_i[n+i]=adr1_i[n+i]+q_array[j]*wert_x;
@@ -422,13 +422,13 @@ namespace AcopChart {
 						// layout.
 						if(!(j==half_size && data_size%2==0)) {
 							if( mirrored==0 ) {
-								if (flag==0)
+								if (intoAdr1==0)
 									adr0_r[n+i]=adr0_r[n+i]-q_array[j+half_size]*wert_x;
 								else
 									adr1_r[n+i]=adr1_r[n+i]-q_array[j+half_size]*wert_x;
 							}
 							else {
-								if (flag==0)
+								if (intoAdr1==0)
 									adr0_r[n+i]=adr0_r[n+i]+q_array[j+half_size]*wert_x;
 								else
 									adr1_r[n+i]=adr1_r[n+i]+q_array[j+half_size]*wert_x;
@@ -436,13 +436,13 @@ namespace AcopChart {
 							
 							if( data_size!=now_data ) {
 								if( mirrored==0 ) {
-									if( flag==0 )
+									if( intoAdr1==0 )
 										adr0_i[n+i]=adr0_i[n+i]+q_array[j+half_size]*wert_y;
 									else
 										adr1_i[n+i]=adr1_i[n+i]+q_array[j+half_size]*wert_y;
 								}
 								else {
-									if( flag==0 )
+									if( intoAdr1==0 )
 										adr0_i[n+i]=adr0_i[n+i]-q_array[j+half_size]*wert_y;
 									else
 										adr1_i[n+i]=adr1_i[n+i]-q_array[j+half_size]*wert_y;
@@ -454,13 +454,13 @@ namespace AcopChart {
 			
 				// Forward results are divided by now_data, so each stage is normalized.
 				if( reverseFFT==0 ) {
-					if( flag==0 )
+					if( intoAdr1==0 )
 						adr0_r[n+i] = adr0_r[n+i]/now_data;
 					else
 						adr1_r[n+i] = adr1_r[n+i]/now_data;
 					
 				  	if( now_data!=2 ) {
-						if( flag==0 )
+						if( intoAdr1==0 )
 				  			adr0_i[n+i] = adr0_i[n+i]/now_data;
 						else
 				  			adr1_i[n+i] = adr1_i[n+i]/now_data;
