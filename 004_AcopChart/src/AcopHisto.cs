@@ -182,8 +182,7 @@ namespace AcopChart
 			double[] det = new double[] { 0 };
 			double[] tmp = new double[] { 0 };
 			int x, y;
-			int count = 0;
-			count = calcDeterminant(matDiv, n, det);
+			int count = calcDeterminant(matDiv, n, det);
 			if (count == 0) {
 				for (x = 0; x < n; x++) {
 
@@ -428,13 +427,11 @@ namespace AcopChart
 					err = 0.001;
 
 					mode = 1; //gaussian fit
-					double Amax = A;
+					double Amax = 0;
 					double Bmax = B;
 					double Cmax = result[1];
 					double XMIN = x[0];
 					double XMAX = x[npoints - 1];
-					Amax = 0;
-					Bmax = result[2];
 
 					//search for max value
 					for (i = 0; i < npoints; i++) {
@@ -1144,8 +1141,8 @@ namespace AcopChart
 									dispyOn[i] = (belowYMin || aboveYMax) ? 0 : 1;
 
 									if (i != (startIndex[n] == 0 ? 0 : startIndex[n] - 1)) {
-										if (((dispxOn[i] == 0) && (prevXOn == 0) && ((belowXMin && prevX > acop.sca[0].max) || ((prevX < acop.sca[0].min) && (aboveXMax != false))) && (prevYOn != 0)) ||
-											 ((dispyOn[i] == 0) && (prevYOn == 0) && ((belowYMin && prevY > acop.sca[1].max) || ((prevY < acop.sca[1].min) && (aboveYMax != false))) && (dispxOn[i] != 0))) {
+										if (((dispxOn[i] == 0) && (prevXOn == 0) && ((belowXMin && prevX > acop.sca[0].max) || ((prevX < acop.sca[0].min) && aboveXMax)) && (prevYOn != 0)) ||
+											 ((dispyOn[i] == 0) && (prevYOn == 0) && ((belowYMin && prevY > acop.sca[1].max) || ((prevY < acop.sca[1].min) && aboveYMax)) && (dispxOn[i] != 0))) {
 											dispxOn[i] = 1;
 											dispyOn[i] = 1;
 										}
@@ -1761,8 +1758,8 @@ namespace AcopChart
 							dispyOn[distTransPos] = (belowYMin || aboveYMax) ? 0 : 1;
 
 							if (((wrapindex == npoints && distTransPos != 0) || (wrapindex != npoints && distTransPos != wrapindex))) {
-								if (((dispxOn[distTransPos] == 0) && (prevXOn == 0) && ((belowXMin && prevX > acop.sca[0].max) || ((prevX < acop.sca[0].min) && (aboveXMax != false))) && (prevYOn != 0)) ||
-									 ((dispyOn[distTransPos] == 0) && (prevYOn == 0) && ((belowYMin && prevY > acop.sca[n].max) || ((prevY < acop.sca[n].min) && (aboveYMax != false))) && (dispxOn[distTransPos] != 0))) {
+								if (((dispxOn[distTransPos] == 0) && (prevXOn == 0) && ((belowXMin && prevX > acop.sca[0].max) || ((prevX < acop.sca[0].min) && aboveXMax)) && (prevYOn != 0)) ||
+									 ((dispyOn[distTransPos] == 0) && (prevYOn == 0) && ((belowYMin && prevY > acop.sca[n].max) || ((prevY < acop.sca[n].min) && aboveYMax)) && (dispxOn[distTransPos] != 0))) {
 									dispxOn[distTransPos] = 1;
 									dispyOn[distTransPos] = 1;
 								}
@@ -2020,8 +2017,7 @@ namespace AcopChart
 			}
 			start = 0;
 			dispindex[start] = -1;
-			int show = 0;
-			show = wrapindex;
+			int show = wrapindex;
 			for (i = 0; i < npoints && start < npoints; i++, show++) {
 				if (show >= npoints) show = 0;
 				if (dispOn[show] != 0) {
