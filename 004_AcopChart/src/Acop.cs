@@ -6,13 +6,13 @@ namespace AcopChart {
 	using Graphics = System.Drawing.Graphics;
 	using Pen = System.Drawing.Pen;
 
+	public delegate void AcopEventHandler(object sender, AcopEvent e);
+
 	/// <summary>
 	/// The chart control: the x, y and secondary y scales, the frame, the traces (AcopHisto) and
 	/// the extra grid lines of the axes (AcopAxis). A trace is loaded with setData and drawn in the
 	/// display mode, FFT or fit set before it.
 	/// </summary>
-	public delegate void AcopEventHandler(object sender, AcopEvent e);
-
 	public class Acop : UserControl {
 		protected internal AcopScale[] sca;
 		protected internal AcopFrame aFrame;
