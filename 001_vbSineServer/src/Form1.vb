@@ -164,9 +164,11 @@ Public Class Form1
         noise = sineInfoTable(devnr).noise
         phase = sineInfoTable(devnr).phase
         ampl = sineInfoTable(devnr).amplitude
+        ' The phase shifts the sine by whole samples, wrapped into the buffer.
+        Dim shift As Integer = (CInt(phase) Mod NUM_VALUES + NUM_VALUES) Mod NUM_VALUES
         ' fill a new buffer 
         For cpt = 0 To NUM_VALUES - 1
-            k = (cpt + CInt(phase) Mod NUM_VALUES + NUM_VALUES) Mod NUM_VALUES
+            k = (cpt + shift) Mod NUM_VALUES
             sinbuf(devnr, k) = Rnd() * noise + Math.Sin(freq * cpt * 6.2832 / 1024) * ampl
         Next cpt
     End Sub
