@@ -253,7 +253,7 @@ namespace AcopChart
 		}
 
 		protected int gaussianNonLinearFit(double[] xin, double[] yin,
-								int length, int flag, double[] fitParameter)
+								int length, int mode, double[] fitParameter)
 		{
 			double[] matDiv;
 			double[] matTmp;
@@ -269,7 +269,7 @@ namespace AcopChart
 			double B = fitParameter[1];
 			double C = fitParameter[2];
 
-			if (flag == 1) {
+			if (mode == 1) {
 				dims = 4;
 			} else dims = 3;
 			matDiv = new double[dims * dims];
@@ -282,7 +282,7 @@ namespace AcopChart
 			for (i = 0; i < dims; i++) {
 				vector[i] = 0;
 				for (k = 0; k < length; k++) {
-					if (flag == 1) {
+					if (mode == 1) {
 						detY = Math.Exp(-0.5 * Math.Pow((xin[k] - B), 2) / Math.Pow(C, 2));
 						detY = yin[k] - A * detY - fitParameter[3];
 						vector[0] = Math.Exp(-0.5 * Math.Pow((xin[k] - B), 2) / Math.Pow(C, 2));
@@ -313,31 +313,31 @@ namespace AcopChart
 			return ret;
 		}
 
-		protected int curveFit(int npoints, double[] x, double[] y, int flag, double[] fitResults)
+		protected int curveFit(int npoints, double[] x, double[] y, int fftMode, double[] fitResults)
 		{
 			int ret;
 			int i;
 			double[] tmpY;
 			int dimension;
 			// first fit the parameter of the curve
-			if (flag == AcopConst.FFT_LINE_FIT) {
+			if (fftMode == AcopConst.FFT_LINE_FIT) {
 				ret = polyfit(x, y, npoints, 1, fitResults);
-			} else if (flag == AcopConst.FFT_EXPONENTIAL_FIT ||
-				  flag == AcopConst.FFT_GAUSSIAN_FIT) {
+			} else if (fftMode == AcopConst.FFT_EXPONENTIAL_FIT ||
+				  fftMode == AcopConst.FFT_GAUSSIAN_FIT) {
 				tmpY = new double[npoints];
 				for (i = 0; i < npoints; i++) tmpY[i] = Math.Log(y[i]);
 				ret = polyfit(x, tmpY, npoints,
-						flag == AcopConst.FFT_EXPONENTIAL_FIT ? 1 : 2, fitResults);
+						fftMode == AcopConst.FFT_EXPONENTIAL_FIT ? 1 : 2, fitResults);
 			} else {
-				if (flag == AcopConst.FFT_POLYNORM_QUADRTIC_FIT) dimension = 2;
-				else if (flag == AcopConst.FFT_POLYNORM_CUBIC_FIT) dimension = 3;
+				if (fftMode == AcopConst.FFT_POLYNORM_QUADRTIC_FIT) dimension = 2;
+				else if (fftMode == AcopConst.FFT_POLYNORM_CUBIC_FIT) dimension = 3;
 				else dimension = 4;
 				ret = polyfit(x, y, npoints, dimension, fitResults);
 			}
 			return ret;
 		}
 
-		protected int applyStatisticOrFit(int flag)
+		protected int applyStatisticOrFit(int fftMode)
 		{
 			double A, B, C, D;
 			double[] result, lastResult, prevStep;
@@ -350,18 +350,18 @@ namespace AcopChart
 			int mode = 0;
 			int maxTries = 300;
 
-			if (flag > AcopConst.FFT_POLYNORM_QUARTIC_FIT || flag <= AcopConst.FFT_RI_INVERSE) return -1;
+			if (fftMode > AcopConst.FFT_POLYNORM_QUARTIC_FIT || fftMode <= AcopConst.FFT_RI_INVERSE) return -1;
 
-			if (flag >= AcopConst.FFT_LINE_FIT &&
-				  flag <= AcopConst.FFT_POLYNORM_QUARTIC_FIT) {
-				curveFitResults[0] = flag;
+			if (fftMode >= AcopConst.FFT_LINE_FIT &&
+				  fftMode <= AcopConst.FFT_POLYNORM_QUARTIC_FIT) {
+				curveFitResults[0] = fftMode;
 				//allocate temp memory
 				result = new double[20];
 				lastResult = new double[20];
 				prevStep = new double[20];
 				divcounter = new int[20];
 				for (i = 0; i < 20; i++) result[i] = 0;
-				ret = curveFit(npoints, x, y, flag, result);
+				ret = curveFit(npoints, x, y, fftMode, result);
 				Array.Copy(result, 0, curveFitResults, 1, 20);
 
 				A = result[0];
@@ -370,11 +370,11 @@ namespace AcopChart
 				if (ret != 0) {
 					return ret;
 				}
-				if (flag == AcopConst.FFT_LINE_FIT) {
+				if (fftMode == AcopConst.FFT_LINE_FIT) {
 					for (i = 0; i < npoints; i++) {
 						y[i] = A * x[i] + B;
 					}
-				} else if (flag == AcopConst.FFT_EXPONENTIAL_FIT) { //exponent 
+				} else if (fftMode == AcopConst.FFT_EXPONENTIAL_FIT) { //exponent 
 					//exponent fit
 					result[0] = Math.Exp(B);
 					result[1] = A;
@@ -410,7 +410,7 @@ namespace AcopChart
 					for (i = 0; i < 3; i++)
 						curveFitResults[6 + i] = divcounter[i];
 
-				} else if (flag == AcopConst.FFT_GAUSSIAN_FIT) { // gaussian
+				} else if (fftMode == AcopConst.FFT_GAUSSIAN_FIT) { // gaussian
 					if (result[0] >= 0) { //concavity upward
 						A = 0;
 						B = 0;
@@ -511,12 +511,12 @@ namespace AcopChart
 					for (i = 0; i < 4; i++)
 						curveFitResults[7 + i] = divcounter[i];
 
-				} else if (flag == AcopConst.FFT_POLYNORM_QUADRTIC_FIT) //polynorm 2
+				} else if (fftMode == AcopConst.FFT_POLYNORM_QUADRTIC_FIT) //polynorm 2
 				{
 					for (i = 0; i < npoints; i++) {
 						y[i] = (A * x[i] * x[i] + B * x[i] + result[2]);
 					}
-				} else if (flag == AcopConst.FFT_POLYNORM_CUBIC_FIT) //polynorm 3
+				} else if (fftMode == AcopConst.FFT_POLYNORM_CUBIC_FIT) //polynorm 3
 				{
 					for (i = 0; i < npoints; i++) {
 						y[i] = (A * Math.Pow(x[i], 3) + B * Math.Pow(x[i], 2) + result[2] * x[i] + result[3]);
@@ -532,8 +532,8 @@ namespace AcopChart
 					if (Math.Abs(saveYShift) > AcopConst.zero_check) y[i] -= saveYShift;
 					if (Math.Abs(saveXShift) > AcopConst.zero_check) x[i] -= saveXShift;
 				}
-			} else if (flag == AcopConst.FFT_DIFFER_STATISTIC ||
-				  flag == AcopConst.FFT_INTEGRAL_STATISTIC) // differ statistical or integral statistical
+			} else if (fftMode == AcopConst.FFT_DIFFER_STATISTIC ||
+				  fftMode == AcopConst.FFT_INTEGRAL_STATISTIC) // differ statistical or integral statistical
 			{
 				if (npoints < 2) return -1;
 				int updown_flag = x[1] > x[0] ? 1 : 0;
@@ -560,7 +560,7 @@ namespace AcopChart
 				npoints = dataSize;
 				for (i = 0; i < npoints; i++) {
 					y[i] = result[i];
-					if ((flag == AcopConst.FFT_INTEGRAL_STATISTIC) && (i != 0))
+					if ((fftMode == AcopConst.FFT_INTEGRAL_STATISTIC) && (i != 0))
 						y[i] += y[i - 1];
 				}
 			}
