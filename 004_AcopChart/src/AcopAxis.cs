@@ -117,13 +117,13 @@ namespace AcopChart {
 		/// Caches width, style and color of entry i so drawAxis can skip making a new pen while
 		/// consecutive lines look alike.
 		/// </summary>
-		void getStroke(int i, bool creat) {
+		void getStroke(int i, bool create) {
 			strokeWidth=penWidth[i];
 			strokeStyle=penStyle[i];
 			lastColor=penColor[i];
 			penIndex=i;
 			
-			if( creat ) {
+			if( create ) {
 				axisStroke[i]?.Dispose();
 				axisStroke[i]=AcopConst.createStroke(lastColor, strokeWidth, strokeStyle);
 			}

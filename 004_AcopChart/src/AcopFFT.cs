@@ -27,10 +27,10 @@ namespace AcopChart {
 		//-------------------------------------
 		// with the output of FFT (real part,imaginary part) in x_array and outf_array
 		// perform other calculations and put the result in outf_array
-		// int specktrum: 1=specktrum, 2=phase, 3=specktrum+phase, 4=realpart+imaginarypart
+		// int fftMode: 1=spectrum, 2=phase, 3=spectrum+phase, 4=realpart+imaginarypart
 		//		  5=real part, 6=imaginary part, 7=real from imaginary (reverse FFT)
 		// return 0: OK, -1: error
-		public int fFT(int n_points, double[] x_array, double[] outf_array, double[] maxPerCut, int specktrum) {
+		public int fFT(int n_points, double[] x_array, double[] outf_array, double[] maxPerCut, int fftMode) {
 			// maxPerCut is in/out: [1] is the threshold fraction and [2] the allowed offset on
 			// input, and [0] gets the weighted peak position.
 			int i,j,k;
@@ -68,11 +68,11 @@ namespace AcopChart {
 			// k flags an odd length, which has no exact Nyquist bin.
 			k=n_points%2;
 			data_size=n_points;
-			reverseFFT=specktrum==AcopConst.FFT_RI_INVERSE ? 1 : 0;
+			reverseFFT=fftMode==AcopConst.FFT_RI_INVERSE ? 1 : 0;
 			c_fourier(data_size, 0);
 
 			// adjustment for positive-only frequency component
-			if( specktrum<AcopConst.FFT_SP || specktrum==AcopConst.FFT_REAL ||  specktrum==AcopConst.FFT_IMAGINARY ) {
+			if( fftMode<AcopConst.FFT_SP || fftMode==AcopConst.FFT_REAL ||  fftMode==AcopConst.FFT_IMAGINARY ) {
 				// Single-result modes keep only bins 0..n/2; the upper half is zeroed in the
 				// output too.
 				for(i=half_size; i<n_points; ++i) {
@@ -86,23 +86,23 @@ namespace AcopChart {
 			
 			// take out imaginary part		
 			for(j=0; j<=half_size; ++j) {
-				if( specktrum==AcopConst.FFT_SPEKTRUM || specktrum==AcopConst.FFT_SP ) {
+				if( fftMode==AcopConst.FFT_SPEKTRUM || fftMode==AcopConst.FFT_SP ) {
 					f_array[j]=(float)Math.Sqrt(adr0_r[j]*adr0_r[j]+adr0_i[j]*adr0_i[j]);
 					// In packed modes bin j's second value goes to j+half; bin 0 and the Nyquist
 					// bin have no room for one.
-					if( specktrum==AcopConst.FFT_SP && j>0 && j+half_size<n_points )
+					if( fftMode==AcopConst.FFT_SP && j>0 && j+half_size<n_points )
 						f_array[j+half_size]=(float)Math.Atan2(adr0_i[j],adr0_r[j]);
 				}
-				else if( specktrum==AcopConst.FFT_PHASE )
+				else if( fftMode==AcopConst.FFT_PHASE )
 					f_array[j]=(float)Math.Atan2(adr0_i[j],adr0_r[j]);
-				else if( specktrum==AcopConst.FFT_RI ) {
+				else if( fftMode==AcopConst.FFT_RI ) {
 					f_array[j]=adr0_r[j];
 					if( j>0 && j+half_size<n_points )
 						f_array[j+half_size]=adr0_i[j];
 				}	
-				else if( specktrum==AcopConst.FFT_REAL )
+				else if( fftMode==AcopConst.FFT_REAL )
 					f_array[j]=adr0_r[j];
-				else if( specktrum==AcopConst.FFT_IMAGINARY)
+				else if( fftMode==AcopConst.FFT_IMAGINARY)
 					f_array[j]=adr0_i[j];
 				else {
 					f_array[j]=adr0_r[j];
@@ -113,8 +113,8 @@ namespace AcopChart {
 			
 			// copy new array into output
 			for(j=0; j<n_points; ++j) {
-				if( (specktrum<AcopConst.FFT_SP || specktrum==AcopConst.FFT_REAL ||
-				  specktrum==AcopConst.FFT_IMAGINARY) && j>half_size )
+				if( (fftMode<AcopConst.FFT_SP || fftMode==AcopConst.FFT_REAL ||
+				  fftMode==AcopConst.FFT_IMAGINARY) && j>half_size )
 					break;
 				outf_array[j]=f_array[j];
 			}
