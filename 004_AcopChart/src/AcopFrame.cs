@@ -30,6 +30,9 @@ namespace AcopChart {
 		/// data point gets a whole number of pixels.
 		/// </summary>
 		protected internal void getOxleftright(AcopHisto pHisto, AcopScale pScale) {
+			// The span is the whole frame unless a raster histogram narrows it below.
+			xleft=0;
+			xright=histRect.Width;
 			if( pHisto.dismode==AcopConst.mode_histogram_rastoring ) {
 				// At most one pixel column per scale unit; below 2, npoints-1 (or 1) is used
 				// instead.
@@ -61,14 +64,6 @@ namespace AcopChart {
 						xright=histRect.Width-(nadjust-nadjust/2)-n;
 					}
 				}
-				else {
-					xleft=0;
-					xright=histRect.Width;
-				}
-			}
-			else {
-				xleft=0;
-				xright=histRect.Width;
 			}
 			
 			// Recomputed from the final edges; absxleft adds the rect's X so the span is in
