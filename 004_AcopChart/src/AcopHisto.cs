@@ -1522,8 +1522,10 @@ namespace AcopChart
 
 			if (arrpoints < npoints) {
 				for (i = arrpoints; i < arraySizeData; i++) {
-					y[i] = arrpoints > 0 ? y[arrpoints - 1] : 0;
-					if (arrpoints > 0) x[i] = x[arrpoints - 1];
+					if (arrpoints > 0) {
+						y[i] = y[arrpoints - 1];
+						x[i] = x[arrpoints - 1];
+					} else y[i] = 0;
 					disable[i] = (char)1;
 					disFlag++;
 				}
