@@ -17,7 +17,7 @@ Public Class PrintForm : Implements IDisposable
     ''' </summary>
     <DllImport("gdi32.dll", EntryPoint:="BitBlt", CharSet:=CharSet.Auto, SetLastError:=True)> _
     Private Shared Function BitBlt( _
-      ByVal hDIDest As IntPtr, _
+      ByVal hdcDest As IntPtr, _
       ByVal nXDest As Integer, _
       ByVal nYDest As Integer, _
       ByVal nWidth As Integer, _
@@ -474,15 +474,15 @@ Public Class PrintForm : Implements IDisposable
 
             ' GetHdc locks each Graphics until ReleaseHdc, so neither object may draw before
             ' the releases below.
-            Dim hdcScreenshot As IntPtr = formGraphics.GetHdc
+            Dim hdcForm As IntPtr = formGraphics.GetHdc
             Dim hdcScreenshotGraphicsContext As IntPtr = formScreenshotGraphicsContext.GetHdc
 
             ' ClientRectangle.X and Y are always 0, so the client area lands at the bitmap's
             ' origin. The copy reads through the form's client DC, not the screen.
-            BitBlt(hdcScreenshotGraphicsContext, formToPrint.ClientRectangle.X, formToPrint.ClientRectangle.Y, formToPrint.ClientRectangle.Width, formToPrint.ClientRectangle.Height, hdcScreenshot, 0, 0, &HCC0020) '&HCC0020 = SRCCOPY
+            BitBlt(hdcScreenshotGraphicsContext, formToPrint.ClientRectangle.X, formToPrint.ClientRectangle.Y, formToPrint.ClientRectangle.Width, formToPrint.ClientRectangle.Height, hdcForm, 0, 0, &HCC0020) '&HCC0020 = SRCCOPY
 
             ' Both handles must be released, or both Graphics objects stay locked.
-            formGraphics.ReleaseHdc(hdcScreenshot)
+            formGraphics.ReleaseHdc(hdcForm)
             formScreenshotGraphicsContext.ReleaseHdc(hdcScreenshotGraphicsContext)
             formScreenshotGraphicsContext.Dispose()
         End If
