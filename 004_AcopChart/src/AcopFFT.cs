@@ -379,9 +379,9 @@ namespace AcopChart {
 						wert_y=1; wert_x=0;
 					}
 					else if( i!=0 && k!=0 ) {
-						// Constant is 2*pi; angle -2*pi*i*k/now_data for the forward transform,
+						// Angle -2*pi*i*k/now_data for the forward transform,
 						// sign flipped for the inverse.
-						wert_x=(float)(-6.283185307179586*i*k/now_data);
+						wert_x=(float)(-2*Math.PI*i*k/now_data);
 						if( reverseFFT!=0 )
 							wert_x=-wert_x;
 				
